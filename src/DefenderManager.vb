@@ -418,7 +418,7 @@ Public Module DefenderManager
         ' surfaces the right product name when Defender is disabled and a
         ' third-party AV is the active solution. Non-fatal: we fall back
         ' to "Windows Defender" name when missing.
-        Dim sc2Query As AvProductInfo = TryQuerySecurityCenter2()
+        Dim sc2Query As SecurityProductInfo = TryQuerySecurityCenter2()
         If sc2Query IsNot Nothing Then
             result.AntivirusProductName = sc2Query.DisplayName
             result.RealTimeProtectionEnabled = sc2Query.RealTimeEnabled
@@ -498,7 +498,7 @@ Public Module DefenderManager
     ''' a coarse real-time signal that works even when Defender isn't
     ''' the active solution. Non-Defender-specific so the caller can
     ''' overlay Defender-WMI-enriched fields afterwards.</summary>
-    Private Function TryQuerySecurityCenter2() As AvProductInfo
+    Private Function TryQuerySecurityCenter2() As SecurityProductInfo
         Try
             Dim scope As New ManagementScope("\\.\root\SecurityCenter2")
             scope.Connect()
@@ -528,7 +528,7 @@ Public Module DefenderManager
                         ' Only the first AntiVirusProduct instance is returned. When several
                         ' products are registered, the first one enumerated decides the name and
                         ' the caller's Defender check.
-                        Return New AvProductInfo With {
+                        Return New SecurityProductInfo With {
                             .DisplayName = displayName,
                             .RealTimeEnabled = rt,
                             .SignatureUpToDate = sigOk
@@ -859,15 +859,6 @@ Public Module DefenderManager
         Public Property LastRefreshed As DateTime
         Public Property Threats As List(Of ThreatInfo)
         Public Property ErrorMessage As String
-    End Class
-
-    ''' <summary>Lightweight holder for the SecurityCenter2 probe result.
-    ''' Surfaced to the caller so the status-gather path can decide
-    ''' whether to run the heavier Defender-WMI query.</summary>
-    Private Class AvProductInfo
-        Public Property DisplayName As String
-        Public Property RealTimeEnabled As Boolean
-        Public Property SignatureUpToDate As Boolean
     End Class
 
     ''' <summary>Wrap a blocking Func in a hard time limit. Used by

@@ -78,4 +78,32 @@ Public Module MouseSettings
         End Try
     End Function
 
+    ''' <summary>
+    ''' SID ("S-1-5-21-...") of the user logged on at the console, or Nothing when no session is
+    ''' attached to the console, nobody is logged on there, or the WTS calls fail.  Failures are
+    ''' logged and not thrown, since the callers call this outside their Try blocks.
+    ''' WTSQueryUserToken needs the LocalSystem account of the service.
+    ''' </summary>
+    Private Function GetActiveUserSid() As String
+        Try
+            Dim sessionId = WTSGetActiveConsoleSessionId()
+            ' 0xFFFFFFFF means no session is attached to the console.
+            If sessionId = UInteger.MaxValue Then Return Nothing
+            Dim token As IntPtr = IntPtr.Zero
+            ' Fails (ERROR_NO_TOKEN) when no user is logged on in that session.
+            If Not WTSQueryUserToken(sessionId, token) Then Return Nothing
+            Try
+                ' WindowsIdentity duplicates the token, so the original is closed below either way.
+                Using identity As New System.Security.Principal.WindowsIdentity(token)
+                    Return identity.User?.Value
+                End Using
+            Finally
+                CloseHandle(token)
+            End Try
+        Catch ex As Exception
+            Program.InternalLog($"[MouseSettings] GetActiveUserSid: {ex.GetType().Name}: {ex.Message}")
+            Return Nothing
+        End Try
+    End Function
+
 End Module

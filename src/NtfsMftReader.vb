@@ -140,7 +140,7 @@ Public Module NtfsMftReader
 
                 ' --- Count total MFT entries ---
                 Dim totalClusters As Long = 0
-                For Each run In dataRuns
+                For Each run As DataRun In dataRuns
                     ' This counts MFT records, not clusters. For example 100 clusters of 4096
                     ' bytes with 1024-byte records gives 409600 \ 1024 = 400 records.
                     totalClusters += run.Clusters * bytesPerCluster \ recSize
@@ -161,7 +161,7 @@ Public Module NtfsMftReader
                 Dim chunkBuf(chunkSize - 1) As Byte
                 Dim progressCounter As Long = 0
 
-                For Each run In dataRuns
+                For Each run As DataRun In dataRuns
                     ct.ThrowIfCancellationRequested()
                     Dim physByteOffset = run.Lcn * bytesPerCluster
                     Dim totalBytes = run.Clusters * bytesPerCluster

@@ -1,7 +1,10 @@
+Imports System.ComponentModel
 Imports System.IO.MemoryMappedFiles
+Imports System.Reflection
 Imports System.Runtime.InteropServices
 Imports System.Security.AccessControl
 Imports System.Security.Principal
+Imports Microsoft.Win32.SafeHandles
 
 ''' <summary>
 ''' 视频流 IPC 共享资源（命名 MMF + 事件）的生命周期管理。
@@ -95,6 +98,115 @@ Friend NotInheritable Class VideoIpcHandles
         Dim sdBytes(psd.BinaryLength - 1) As Byte
         psd.GetBinaryForm(sdBytes, 0)
         Return sdBytes
+    End Function
+
+    Private Const ERROR_ALREADY_EXISTS As Integer = 183
+    Private Shared ReadOnly INVALID_HANDLE_VALUE As New IntPtr(-1)
+
+    ''' <summary>
+    ''' Creates one stream's IPC objects: the named MMF (MmfSize bytes) and the DataReady,
+    ''' Consumed and ForceIDR events, all named "Global\RCA_Video_&lt;guid&gt;_..." so that each
+    ''' call gets its own.  Only <paramref name="userSid"/> is granted access by the objects'
+    ''' DACLs; the creator keeps working through the handles returned here.
+    ''' </summary>
+    ''' <param name="userSid">User of the session the video engine helper runs in.</param>
+    ''' <remarks>
+    ''' All events are auto-reset.  Consumed starts signalled: nothing is unread yet, so the
+    ''' helper may write its first frame at once.  Win32 failures propagate to the caller
+    ''' (DllNotFoundException / PlatformNotSupportedException where Windows is absent).
+    ''' </remarks>
+    Friend Shared Function Create(userSid As SecurityIdentifier) As VideoIpcHandles
+        Dim baseName = $"Global\RCA_Video_{Guid.NewGuid():N}"
+        Dim mmfName = baseName & "_MMF"
+        Dim eventName = baseName & "_DataReady"
+        Dim consumedEventName = baseName & "_Consumed"
+        Dim forceIDREventName = baseName & "_ForceIDR"
+
+        Dim mmf As MemoryMappedFile = Nothing
+        Dim waitHandle As Threading.EventWaitHandle = Nothing
+        Dim consumedHandle As Threading.EventWaitHandle = Nothing
+        Dim forceIDRHandle As Threading.EventWaitHandle = Nothing
+        Try
+            mmf = CreateMmf(mmfName, userSid)
+
+            Dim eventSecurity As New EventWaitHandleSecurity()
+            eventSecurity.AddAccessRule(New EventWaitHandleAccessRule(userSid, EventWaitHandleRights.FullControl, AccessControlType.Allow))
+            waitHandle = CreateEvent(eventName, False, eventSecurity)
+            consumedHandle = CreateEvent(consumedEventName, True, eventSecurity)
+            forceIDRHandle = CreateEvent(forceIDREventName, False, eventSecurity)
+
+            Return New VideoIpcHandles(mmfName, eventName, consumedEventName, forceIDREventName,
+                                       mmf, waitHandle, consumedHandle, forceIDRHandle)
+        Catch
+            ' What was created before the failure is released; the exception goes to the caller.
+            forceIDRHandle?.Dispose()
+            consumedHandle?.Dispose()
+            waitHandle?.Dispose()
+            mmf?.Dispose()
+            Throw
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' CreateFileMappingW with the BuildSd descriptor, the returned handle wrapped as a
+    ''' MemoryMappedFile.  The handle is wrapped rather than reopened by name, because the DACL
+    ''' grants only the user: opening by name would be denied to the creating service account.
+    ''' </summary>
+    Private Shared Function CreateMmf(name As String, userSid As SecurityIdentifier) As MemoryMappedFile
+        Dim sd = BuildSd(userSid)
+        Dim sdPin = GCHandle.Alloc(sd, GCHandleType.Pinned)
+        Dim saPtr As IntPtr = IntPtr.Zero
+        Dim hMap As IntPtr = IntPtr.Zero
+        Try
+            Dim sa As New SECURITY_ATTRIBUTES()
+            sa.nLength = Marshal.SizeOf(Of SECURITY_ATTRIBUTES)()
+            sa.lpSecurityDescriptor = sdPin.AddrOfPinnedObject()
+            sa.bInheritHandle = 0
+            saPtr = Marshal.AllocHGlobal(sa.nLength)
+            Marshal.StructureToPtr(sa, saPtr, False)
+
+            ' Backed by the paging file (INVALID_HANDLE_VALUE); the size is split into high and low
+            ' 32-bit halves.
+            hMap = CreateFileMappingW(INVALID_HANDLE_VALUE, saPtr, PAGE_READWRITE,
+                                      CUInt(MmfSize >> 32), CUInt(MmfSize And &HFFFFFFFFL), name)
+            Dim lastError = Marshal.GetLastWin32Error()
+            If hMap = IntPtr.Zero Then Throw New Win32Exception(lastError, $"CreateFileMappingW('{name}') failed")
+            ' An existing object keeps its own DACL, which this call did not set.
+            If lastError = ERROR_ALREADY_EXISTS Then Throw New InvalidOperationException($"'{name}' already exists")
+
+            Dim handle As New SafeMemoryMappedFileHandle()
+            Marshal.InitHandle(handle, hMap)
+            hMap = IntPtr.Zero   ' now owned by the safe handle
+            Try
+                ' MemoryMappedFile has no public constructor taking a handle; its private one is
+                ' the one OpenExisting uses for the handle it opens.
+                Dim ctor = GetType(MemoryMappedFile).GetConstructor(BindingFlags.Instance Or BindingFlags.NonPublic, Nothing,
+                                                                     {GetType(SafeMemoryMappedFileHandle)}, Nothing)
+                If ctor Is Nothing Then Throw New MissingMethodException(NameOf(MemoryMappedFile), ".ctor(SafeMemoryMappedFileHandle)")
+                Return DirectCast(ctor.Invoke({handle}), MemoryMappedFile)
+            Catch
+                handle.Dispose()
+                Throw
+            End Try
+        Finally
+            If hMap <> IntPtr.Zero Then CloseHandle(hMap)
+            If saPtr <> IntPtr.Zero Then Marshal.FreeHGlobal(saPtr)
+            sdPin.Free()
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Creates a named auto-reset event with the given security; an event of that name that
+    ''' already exists is refused.
+    ''' </summary>
+    Private Shared Function CreateEvent(name As String, initialState As Boolean, security As EventWaitHandleSecurity) As Threading.EventWaitHandle
+        Dim createdNew As Boolean
+        Dim evt = Threading.EventWaitHandleAcl.Create(initialState, Threading.EventResetMode.AutoReset, name, createdNew, security)
+        If Not createdNew Then
+            evt.Dispose()
+            Throw New InvalidOperationException($"'{name}' already exists")
+        End If
+        Return evt
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -236,7 +236,7 @@ Public Module WindowsUpdateScanner
         ' Highest folder name first
         Array.Sort(candidates)
         Array.Reverse(candidates)
-        For Each dir In candidates
+        For Each dir As String In candidates
             Dim exe = IO.Path.Combine(dir, "winget.exe")
             If IO.File.Exists(exe) Then Return exe
         Next
