@@ -63,8 +63,8 @@ Public Class VP8RtpParser
         Dim firstByte As Byte = payload(index)
         
         Dim extensionBit As Boolean = (firstByte And &H80) <> 0 ' Bit 7: Extension
-        Dim nonReference As Boolean = (firstByte And &H10) <> 0 ' Bit 4: Non-reference
-        header.StartOfPartition = (firstByte And &H01) <> 0 ' Bit 0: Start of Partition
+        Dim nonReference As Boolean = (firstByte And &H20) <> 0 ' Bit 5: Non-reference
+        header.StartOfPartition = (firstByte And &H10) <> 0 ' Bit 4: Start of Partition
         
         index += 1
         

@@ -8,7 +8,7 @@ Public Module TenantHelper
     Public Const DefaultTenantId As String = "default"
     Public Const MaxLength As Integer = 64
 
-    Private ReadOnly _validPattern As New Regex("^[a-z0-9_\-]+$", RegexOptions.Compiled)
+    Private ReadOnly _validPattern As New Regex("^[a-z0-9_\-]+\z", RegexOptions.Compiled)
 
     Public Function NormalizeTenantId(value As String) As String
         If value Is Nothing Then
