@@ -100,7 +100,6 @@ Friend NotInheritable Class VideoIpcHandles
         Return sdBytes
     End Function
 
-    Private Const ERROR_ALREADY_EXISTS As Integer = 183
     Private Shared ReadOnly INVALID_HANDLE_VALUE As New IntPtr(-1)
 
     ''' <summary>
@@ -131,9 +130,9 @@ Friend NotInheritable Class VideoIpcHandles
 
             Dim eventSecurity As New EventWaitHandleSecurity()
             eventSecurity.AddAccessRule(New EventWaitHandleAccessRule(userSid, EventWaitHandleRights.FullControl, AccessControlType.Allow))
-            waitHandle = CreateEvent(eventName, False, eventSecurity)
-            consumedHandle = CreateEvent(consumedEventName, True, eventSecurity)
-            forceIDRHandle = CreateEvent(forceIDREventName, False, eventSecurity)
+            waitHandle = Threading.EventWaitHandleAcl.Create(False, Threading.EventResetMode.AutoReset, eventName, Nothing, eventSecurity)
+            consumedHandle = Threading.EventWaitHandleAcl.Create(True, Threading.EventResetMode.AutoReset, consumedEventName, Nothing, eventSecurity)
+            forceIDRHandle = Threading.EventWaitHandleAcl.Create(False, Threading.EventResetMode.AutoReset, forceIDREventName, Nothing, eventSecurity)
 
             Return New VideoIpcHandles(mmfName, eventName, consumedEventName, forceIDREventName,
                                        mmf, waitHandle, consumedHandle, forceIDRHandle)
@@ -169,10 +168,7 @@ Friend NotInheritable Class VideoIpcHandles
             ' 32-bit halves.
             hMap = CreateFileMappingW(INVALID_HANDLE_VALUE, saPtr, PAGE_READWRITE,
                                       CUInt(MmfSize >> 32), CUInt(MmfSize And &HFFFFFFFFL), name)
-            Dim lastError = Marshal.GetLastWin32Error()
-            If hMap = IntPtr.Zero Then Throw New Win32Exception(lastError, $"CreateFileMappingW('{name}') failed")
-            ' An existing object keeps its own DACL, which this call did not set.
-            If lastError = ERROR_ALREADY_EXISTS Then Throw New InvalidOperationException($"'{name}' already exists")
+            If hMap = IntPtr.Zero Then Throw New Win32Exception(Marshal.GetLastWin32Error(), $"CreateFileMappingW('{name}') failed")
 
             Dim handle As New SafeMemoryMappedFileHandle()
             Marshal.InitHandle(handle, hMap)
@@ -193,20 +189,6 @@ Friend NotInheritable Class VideoIpcHandles
             If saPtr <> IntPtr.Zero Then Marshal.FreeHGlobal(saPtr)
             sdPin.Free()
         End Try
-    End Function
-
-    ''' <summary>
-    ''' Creates a named auto-reset event with the given security; an event of that name that
-    ''' already exists is refused.
-    ''' </summary>
-    Private Shared Function CreateEvent(name As String, initialState As Boolean, security As EventWaitHandleSecurity) As Threading.EventWaitHandle
-        Dim createdNew As Boolean
-        Dim evt = Threading.EventWaitHandleAcl.Create(initialState, Threading.EventResetMode.AutoReset, name, createdNew, security)
-        If Not createdNew Then
-            evt.Dispose()
-            Throw New InvalidOperationException($"'{name}' already exists")
-        End If
-        Return evt
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
