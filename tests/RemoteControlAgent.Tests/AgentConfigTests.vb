@@ -1,7 +1,7 @@
 ''' <summary>
 ''' AgentConfig.Load/Save on agent.config next to the test binaries. AgentConfig is a Module (global
 ''' state), so these run in their own collection; the file found there first is put back after each test.
-''' Registry calls throw PlatformNotSupportedException here, which Load and Save must survive.
+''' Registry calls fail here (Registry.LocalMachine is not there), which Load and Save must survive.
 ''' </summary>
 <Collection("AgentConfig")>
 Public Class AgentConfigTests
