@@ -22,12 +22,6 @@ Public Class DxgiCapture
     Private _output As IDXGIOutput1
     Private _duplication As IDXGIOutputDuplication
     Private _staging As ID3D11Texture2D
-    Private _width As Integer
-    Private _height As Integer
-    Private _lastMouseUpdateTime As Long
-    Private _lastPresentTime As Long
-    Private _lastTotalMetadataBufferSize As Integer
-    Private _lastAccumulatedFrames As Integer
 
     Public Sub New(outputIndex As Integer)
         Me.New(-1, outputIndex)
@@ -48,40 +42,11 @@ Public Class DxgiCapture
     End Sub
 
     Public ReadOnly Property Width As Integer Implements IScreenCaptureBackend.Width
-        Get
-            Return _width
-        End Get
-    End Property
-
     Public ReadOnly Property Height As Integer Implements IScreenCaptureBackend.Height
-        Get
-            Return _height
-        End Get
-    End Property
-
     Public ReadOnly Property LastMouseUpdateTime As Long Implements IScreenCaptureBackend.LastMouseUpdateTime
-        Get
-            Return _lastMouseUpdateTime
-        End Get
-    End Property
-
     Public ReadOnly Property LastPresentTime As Long Implements IScreenCaptureBackend.LastPresentTime
-        Get
-            Return _lastPresentTime
-        End Get
-    End Property
-
     Public ReadOnly Property LastTotalMetadataBufferSize As Integer Implements IScreenCaptureBackend.LastTotalMetadataBufferSize
-        Get
-            Return _lastTotalMetadataBufferSize
-        End Get
-    End Property
-
     Public ReadOnly Property LastAccumulatedFrames As Integer Implements IScreenCaptureBackend.LastAccumulatedFrames
-        Get
-            Return _lastAccumulatedFrames
-        End Get
-    End Property
 
     ''' <summary>
     ''' Finds the output (see New for the two index forms) and creates a D3D11 device on its

@@ -36,10 +36,6 @@ Public Class WgcCapture
     Private _framePool As Direct3D11CaptureFramePool
     Private _session As GraphicsCaptureSession
     Private ReadOnly _frameArrived As New AutoResetEvent(False)
-    Private _width As Integer
-    Private _height As Integer
-    Private _lastPresentTime As Long
-    Private _lastAccumulatedFrames As Integer
 
     Public Sub New(outputIndex As Integer)
         Try
@@ -71,41 +67,13 @@ Public Class WgcCapture
     End Sub
 
     Public ReadOnly Property Width As Integer Implements IScreenCaptureBackend.Width
-        Get
-            Return _width
-        End Get
-    End Property
-
     Public ReadOnly Property Height As Integer Implements IScreenCaptureBackend.Height
-        Get
-            Return _height
-        End Get
-    End Property
-
     Public ReadOnly Property LastMouseUpdateTime As Long Implements IScreenCaptureBackend.LastMouseUpdateTime
-        Get
-            Return 0
-        End Get
-    End Property
 
     ''' <summary>SystemRelativeTime of the last frame, in 100-ns ticks.</summary>
     Public ReadOnly Property LastPresentTime As Long Implements IScreenCaptureBackend.LastPresentTime
-        Get
-            Return _lastPresentTime
-        End Get
-    End Property
-
     Public ReadOnly Property LastTotalMetadataBufferSize As Integer Implements IScreenCaptureBackend.LastTotalMetadataBufferSize
-        Get
-            Return 0
-        End Get
-    End Property
-
     Public ReadOnly Property LastAccumulatedFrames As Integer Implements IScreenCaptureBackend.LastAccumulatedFrames
-        Get
-            Return _lastAccumulatedFrames
-        End Get
-    End Property
 
     Public Function GetNextFrame(ByRef bgraBytes As Byte(), Optional timeoutMs As UInteger = 0) As Boolean Implements IScreenCaptureBackend.GetNextFrame
         Dim frame As Direct3D11CaptureFrame = _framePool.TryGetNextFrame()
