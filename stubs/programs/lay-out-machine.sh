@@ -12,10 +12,16 @@
 #   Windows/System32/C:\Windows\System32\sru\SRUDB.dat
 #                                                  AppHistoryScanner's SRUM_DB_PATH, one file of that name;
 #                                                  the ESE stand-in's JSON (format below), 2 apps, 2 users
-#   Windows/System32/C:\/...                       DiskAnalyzer's drive root "C:\" (a folder of that name)
-#   Windows/System32/{ping,tracert,nslookup,powershell}.exe
+#   Windows/System32/C:\/...                       DiskAnalyzer's drive root "C:\" (a folder of that name);
+#                                                  also volume C (disk 0, SSD) for DriveOptimiser
+#   Windows/System32/D:\/...                       volume D (disk 1, HDD), a few files
+#   Windows/System32/volumes.csv                   the volumes C and D, which the Storage module and
+#                                                  defrag.exe read (format in the Storage module)
+#   Windows/System32/{ping,tracert,nslookup,powershell,defrag}.exe
 #                                                  found on PATH, as System32 is on Windows
 #   Windows/System32/WindowsPowerShell/v1.0/Modules/Defender   Get-MpComputerStatus; on PSModulePath
+#   Windows/System32/WindowsPowerShell/v1.0/Modules/Storage    Get-Volume, Get-Partition, Get-PhysicalDisk,
+#                                                  Optimize-Volume; on PSModulePath
 #   Users/<user>/AppData/Local/Microsoft/WindowsApps/winget.exe (+ winget-upgrades.json, 3 packages)
 #                                                  WindowsUpdateScanner: System\..\..\Users\*\AppData\...
 #   ProgramData/Microsoft/Windows Defender/Platform/4.18.24090.11-0/MpCmdRun.exe
@@ -46,12 +52,12 @@ bridge="$root/Program Files/OpcBridge"
 modules="$sys32/WindowsPowerShell/v1.0/Modules"
 mkdir -p "$sys32" "$apps" "$platform" "$bridge" "$modules" "$root/Users/$user/Documents" "$root/Users/bob/Documents"
 
-install -m 755 "$stubs"/{esentutl,ping,tracert,nslookup,powershell}.exe "$sys32/"
+install -m 755 "$stubs"/{esentutl,ping,tracert,nslookup,powershell,defrag}.exe "$sys32/"
 install -m 755 "$stubs/winget.exe" "$apps/"
 install -m 755 "$stubs/MpCmdRun.exe" "$platform/"
 install -m 755 "$stubs/OpcBridge.exe" "$bridge/"
-rm -rf "$modules/Defender"
-cp -r "$stubs/Modules/Defender" "$modules/"
+rm -rf "$modules/Defender" "$modules/Storage"
+cp -r "$stubs/Modules/Defender" "$stubs/Modules/Storage" "$modules/"
 
 # Files on the "drive" that DiskAnalyzer scans, and a few in the user profiles for Defender's scans.
 drive="$sys32/C:\\"
@@ -63,6 +69,19 @@ head -c 800000 /dev/zero > "$drive/Windows/Temp/cache.bin"
 head -c 50000 /dev/zero > "$drive/Program Files/Tool/tool.exe"
 printf 'quarterly figures\n' > "$root/Users/$user/Documents/figures.csv"
 printf 'to do\n' > "$root/Users/bob/Documents/todo.txt"
+
+# A second drive, D: on a hard disk, and the volume table (C: is the drive above, on an SSD).
+data="$sys32/D:\\"
+mkdir -p "$data/Backups" "$data/Media"
+head -c 600000 /dev/zero > "$data/Backups/2026-11.zip"
+head -c 650000 /dev/zero > "$data/Backups/2026-12.zip"
+head -c 400000 /dev/zero > "$data/Media/intro.mp4"
+printf 'backups of the office share\n' > "$data/readme.txt"
+cat > "$sys32/volumes.csv" <<'EOF'
+DriveLetter,DriveType,DiskNumber,MediaType,Size,Folder
+C,Fixed,0,SSD,137438953472,C:\
+D,Fixed,1,HDD,1099511627776,D:\
+EOF
 
 cat > "$apps/winget-upgrades.json" <<'EOF'
 [

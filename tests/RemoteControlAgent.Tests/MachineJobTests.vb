@@ -31,12 +31,16 @@ Public Class MachineJobTests
     End Sub
 
     <Fact>
-    Public Sub Drive_optimise_streams_the_script_and_completes()
+    Public Sub Drive_optimise_trims_the_ssd_defragments_the_hdd_and_completes()
         Dim ctl = NewId(), job = NewId()
         _f.Send("StartDriveOptimise", ctl, job)
         Dim done = _f.WaitFor("SendDriveOptimiseComplete", job, 120)
         Assert.True(done(2).GetBoolean(), done.ToString())
-        _f.WaitFor("SendDriveOptimiseOutput", job & """,""Drive optimisation started.")
+        ' C: (SSD) through the Storage stand-in's Optimize-Volume, D: (HDD) through defrag.exe's report.
+        For Each line In {"[C:] SSD detected", "[C:] Retrim of C: finished", "[C:] TRIM complete (SSD)",
+                          "[D:] HDD detected", "[D:]     Files         = 4", "[D:] Defrag complete (HDD)", "All drives processed."}
+            _f.WaitFor("SendDriveOptimiseOutput", job & """,""" & line)
+        Next
     End Sub
 
     <Fact>
