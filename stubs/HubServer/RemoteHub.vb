@@ -47,19 +47,14 @@ Public Class RemoteHub
         Print(NameOf(AgentDiagnostic), tunnelId, tag, message)
     End Sub
 
-    ''' <summary>Answers the number of rows in the batch (the JSON array's elements, or those of an
-    ''' object's first array property); -1 when the text is no JSON.</summary>
+    ''' <summary>Answers the number of rows in the batch (the JSON array's elements); -1 when the text is
+    ''' no JSON.</summary>
     Public Function UploadLogSamples(agentGuid As String, json As String) As Integer
         Print(NameOf(UploadLogSamples), agentGuid, json)
         Try
             Using doc = JsonDocument.Parse(json)
                 Dim root = doc.RootElement
                 If root.ValueKind = JsonValueKind.Array Then Return root.GetArrayLength()
-                If root.ValueKind = JsonValueKind.Object Then
-                    For Each p In root.EnumerateObject()
-                        If p.Value.ValueKind = JsonValueKind.Array Then Return p.Value.GetArrayLength()
-                    Next
-                End If
                 Return 0
             End Using
         Catch ex As Exception When TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentNullException
