@@ -14,7 +14,6 @@ Namespace Vortice.MediaFoundation
 
         ' MF_SDK_VERSION (2) in the high word, MF_API_VERSION (0x70) in the low word.
         Private Const MF_VERSION As Integer = &H20070
-        Private Const MFSTARTUP_LITE As Integer = 1
         Private Const MFSTARTUP_FULL As Integer = 0
 
         <DllImport("mfplat.dll", EntryPoint:="MFStartup", ExactSpelling:=True)>
@@ -25,10 +24,11 @@ Namespace Vortice.MediaFoundation
         Private Shared Function NativeMFShutdown() As Integer
         End Function
 
-        Public Shared Sub MFStartup(Optional useLightVersion As Boolean = False)
+        ''' <summary>Full startup; HwH264Encoder asks for no light version.</summary>
+        Public Shared Sub MFStartup(useLightVersion As Boolean)
             Dim hr As Integer
             Try
-                hr = NativeMFStartup(MF_VERSION, If(useLightVersion, MFSTARTUP_LITE, MFSTARTUP_FULL))
+                hr = NativeMFStartup(MF_VERSION, MFSTARTUP_FULL)
             Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
                 Throw New PlatformNotSupportedException("Media Foundation is not available on this machine (mfplat.dll could not be loaded).", ex)
             End Try
@@ -98,12 +98,6 @@ Namespace Vortice.MediaFoundation
     Public Class IMFAttributes
         Implements IDisposable
 
-        Public Sub New(nativePtr As IntPtr)
-            NativePointer = nativePtr
-        End Sub
-
-        Public ReadOnly Property NativePointer As IntPtr
-
         Public Sub [Set](guidKey As Guid, value As Guid)
             Throw MediaFactory.NotHere()
         End Sub
@@ -135,7 +129,6 @@ Namespace Vortice.MediaFoundation
     Public Class IMFMediaType
         Inherits IMFAttributes
         Private Sub New()
-            MyBase.New(IntPtr.Zero)
         End Sub
     End Class
 
@@ -143,29 +136,21 @@ Namespace Vortice.MediaFoundation
     Public Class IMFActivate
         Inherits IMFAttributes
         Public Sub New(nativePtr As IntPtr)
-            MyBase.New(nativePtr)
         End Sub
     End Class
 
     Public Class IMFSample
         Inherits IMFAttributes
         Private Sub New()
-            MyBase.New(IntPtr.Zero)
         End Sub
 
-        Public Property SampleTime As Long
-            Get
-                Throw MediaFactory.NotHere()
-            End Get
+        Public WriteOnly Property SampleTime As Long
             Set(value As Long)
                 Throw MediaFactory.NotHere()
             End Set
         End Property
 
-        Public Property SampleDuration As Long
-            Get
-                Throw MediaFactory.NotHere()
-            End Get
+        Public WriteOnly Property SampleDuration As Long
             Set(value As Long)
                 Throw MediaFactory.NotHere()
             End Set

@@ -131,10 +131,13 @@ Public Class AgentJobTests
     End Sub
 
     <Fact>
-    Public Sub Mouse_swap_is_unknown_here()
-        Dim ctl = NewCtl()
+    Public Sub Mouse_swap_is_unknown_here_and_a_set_is_not_written()
+        Dim ctl = NewCtl(), ctl2 = NewCtl()
         _f.Send("GetMouseSwap", ctl)
         Assert.Equal(JsonValueKind.Null, _f.Reply("MouseSwap", ctl).ValueKind)
+        _f.Send("SetMouseSwap", ctl2, True)
+        Assert.Equal(JsonValueKind.Null, _f.Reply("MouseSwap", ctl2).ValueKind)
+        _f.WaitFor("[", "SetSwapped skipped")
     End Sub
 
     <Fact>

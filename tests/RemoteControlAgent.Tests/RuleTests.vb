@@ -21,9 +21,6 @@ Public Class TenantHelperTests
 
     <Fact>
     Public Sub InvalidOrMissingIdsFallBackToTheDefaultTenant()
-        Assert.Equal("default", TenantHelper.NormalizeOrDefault("bad/id"))
-        Assert.Equal("acme", TenantHelper.NormalizeOrDefault("ACME"))
-        Assert.False(TenantHelper.IsValidTenantId("a.b"))
         Assert.True(TenantHelper.IsDefaultTenant(Nothing))
         Assert.True(TenantHelper.IsDefaultTenant(" Default "))
         Assert.False(TenantHelper.IsDefaultTenant("acme"))

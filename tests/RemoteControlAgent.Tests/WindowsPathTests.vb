@@ -2,12 +2,6 @@
 Public Class WindowsPathTests
 
     <Fact>
-    Public Sub MouseSwapIsUnknownAndNotWrittenWithoutAConsoleUser()
-        Assert.Null(MouseSettings.GetSwapped())
-        Assert.False(MouseSettings.SetSwapped(True))
-    End Sub
-
-    <Fact>
     Public Sub VideoEngineWithBogusNamesExitsWithAnExitCodeAndLogsTheFailedStep()
         Dim log = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "RemoteControlAgent", "agent.log")
         Dim start = If(File.Exists(log), New FileInfo(log).Length, 0L)
