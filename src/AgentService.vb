@@ -12,7 +12,6 @@ Public Class AgentService
     Private _hub As HubConnection
     Private _logging As LoggingEngine
     Private _stream As ScreenStreamer
-    Private _loggingStarted As Integer = 0
     Private ReadOnly _chat As New RecentChatCache()
     Private ReadOnly _stopping As New CancellationTokenSource()
 
@@ -23,6 +22,9 @@ Public Class AgentService
         _hub = New HubConnectionBuilder().WithUrl(AgentConfig.ServerUrl).WithAutomaticReconnect().Build()
         DiagBridge.Hub = _hub
         _logging = New LoggingEngine(AddressOf RunBridge, AddressOf ForwardSamplesAsync)
+        ' Logging resumes whether or not the hub answers; samples wait in the local store.
+        _logging.ResumeFromDisk()
+        _logging.StartBackground()
         _stream = New ScreenStreamer(_hub)
         RegisterHandlers()
         AddHandler _hub.Reconnected, Function(id) OnConnectedAsync()
@@ -58,10 +60,6 @@ Public Class AgentService
             Program.InternalLog($"[Agent] RegisterAgent failed: {ex.Message}")
         End Try
         Await WindowsUpdateScanner.ResumeIfPendingAsync(AgentConfig.ServerUrl, AgentConfig.AgentGuid, _hub)
-        If Interlocked.Exchange(_loggingStarted, 1) = 0 Then
-            _logging.ResumeFromDisk()
-            _logging.StartBackground()
-        End If
     End Function
 
     Private Function OnClosedAsync(ex As Exception) As Task

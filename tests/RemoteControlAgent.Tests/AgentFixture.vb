@@ -25,6 +25,11 @@ Public Class AgentFixture
     Private ReadOnly _agent As Process
 
     Public Sub New()
+        Me.New(True)
+    End Sub
+
+    ''' <param name="hubAnswers">False: no HubServer is started, so the agent's hub URL answers nothing.</param>
+    Friend Sub New(hubAnswers As Boolean)
         Repo = AppContext.BaseDirectory
         While Not File.Exists(Path.Combine(Repo, "RemoteControlAgent.slnx"))
             Repo = Path.GetDirectoryName(Repo.TrimEnd("/"c))
@@ -36,7 +41,7 @@ Public Class AgentFixture
         listener.Start()
         _hubUrl = $"http://127.0.0.1:{CType(listener.LocalEndpoint, IPEndPoint).Port}"
         listener.Stop()
-        _hub = Start("dotnet", {Path.Combine(Repo, "stubs", "HubServer", "bin", "Debug", "net10.0", "HubServer.dll"), "--urls", _hubUrl})
+        If hubAnswers Then _hub = Start("dotnet", {Path.Combine(Repo, "stubs", "HubServer", "bin", "Debug", "net10.0", "HubServer.dll"), "--urls", _hubUrl})
 
         ' The agent runs from its own folder on the machine, with agent.config beside it.
         Dim agentDir = Path.Combine(Machine, "Program Files", "RemoteControlAgent")
@@ -45,7 +50,7 @@ Public Class AgentFixture
                            {$"serverurl={_hubUrl}/remotehub", $"agentguid={AgentGuid}", "customername=TestCustomer"})
         Dim script = $"eval ""$('{Path.Combine(Repo, "stubs", "programs", "lay-out-machine.sh")}' '{Machine}')"" && exec dotnet '{Path.Combine(agentDir, "RemoteControlAgent.dll")}'"
         _agent = Start("bash", {"-c", script})
-        WaitFor("RegisterAgent", AgentGuid, 90)
+        If hubAnswers Then WaitFor("RegisterAgent", AgentGuid, 90)
     End Sub
 
     Private Function Start(exe As String, args As String()) As Process

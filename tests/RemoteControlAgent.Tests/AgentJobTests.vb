@@ -147,6 +147,45 @@ Public Class AgentJobTests
         Assert.StartsWith("find the capture session failed", _f.WaitFor("ScreenStreamError", viewer)(1).GetString())
     End Sub
 
+    <Fact>
+    Public Sub A_persisted_logging_profile_is_polled_after_a_start_while_the_hub_answers_nothing()
+        Dim dev = "resume-" & Guid.NewGuid().ToString("N")
+        Dim profile = New With {.DeviceId = dev, .ProgId = "Sim.OpcServer.1", .IntervalSeconds = 1, .Mode = "Local", .Enabled = True, .Items = {"Line1.Temperature"}}
+        WithStateFile("logjobs.json", JsonSerializer.Serialize({profile}),
+            Sub()
+                Using agent As New AgentFixture(hubAnswers:=False)
+                    Dim reads = Path.Combine(agent.Machine, "Program Files", "OpcBridge", "opc-reads.log")
+                    WaitUntil(Function() File.Exists(reads) AndAlso File.ReadAllText(reads).Contains("Sim.OpcServer.1 Line1.Temperature"), 60)
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub A_pending_winget_update_is_installed_on_connecting_and_the_rescan_uploaded_without_it()
+        WithStateFile("pending_updates.json", "[""WINGET::Git.Git""]",
+            Sub()
+                Using agent As New AgentFixture()
+                    Dim upload = agent.WaitFor("upload-inventory " & agent.AgentGuid, "WINGET::", 120)
+                    Dim ids = upload.EnumerateArray().Select(Function(u) u.GetProperty("UpdateID").GetString()).ToList()
+                    Assert.Contains("WINGET::Mozilla.Firefox", ids)
+                    Assert.DoesNotContain("WINGET::Git.Git", ids)
+                End Using
+            End Sub)
+    End Sub
+
+    ''' <summary>Runs body with the agent's state file of that name holding text, then puts back what was there.</summary>
+    Private Shared Sub WithStateFile(name As String, text As String, body As Action)
+        Dim state = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "RemoteControlAgent", name)
+        Dim before = If(File.Exists(state), File.ReadAllText(state), Nothing)
+        Directory.CreateDirectory(Path.GetDirectoryName(state))
+        File.WriteAllText(state, text)
+        Try
+            body()
+        Finally
+            If before Is Nothing Then File.Delete(state) Else File.WriteAllText(state, before)
+        End Try
+    End Sub
+
     Private Shared Sub WaitUntil(check As Func(Of Boolean), Optional seconds As Integer = 20)
         Dim deadline = DateTime.UtcNow.AddSeconds(seconds)
         While Not check()
