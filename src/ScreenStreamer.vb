@@ -2,7 +2,7 @@ Imports Microsoft.AspNetCore.SignalR.Client
 
 ''' <summary>
 ''' The Session 0 side of screen streaming: creates the shared map and events, starts the
-''' --videoengine helper in the user's session, and hands each encoded frame to the viewers.
+''' --videoengine helper in the capture session, and hands each encoded frame to the viewers.
 ''' One helper serves every viewer; it stops when the last viewer leaves.
 ''' </summary>
 Friend Class ScreenStreamer
@@ -31,7 +31,10 @@ Friend Class ScreenStreamer
                 Dim sessionId = WtsSessionFinder.FindCaptureSession()
                 If sessionId < 0 Then Throw New InvalidOperationException("no user session to capture")
                 stage = "create the shared map and events"
-                _ipc = VideoIpcHandles.Create(SessionLauncher.GetSessionUserSid(sessionId))
+                ' The helper runs with the agent's own token, so the DACL names the agent's SID.
+                Using self = Security.Principal.WindowsIdentity.GetCurrent()
+                    _ipc = VideoIpcHandles.Create(self.User)
+                End Using
                 stage = "launch the video engine"
                 _helper = SessionLauncher.LaunchInUserSession(sessionId,
                     $"""{Environment.ProcessPath}"" --videoengine {_ipc.MmfName} {_ipc.EventName} {fps} {bitrateKbps} {monitorIndex} {AgentConfig.VideoEncoder} {_ipc.ConsumedEventName} {_ipc.ForceIDREventName}")
@@ -86,8 +89,9 @@ Friend Class ScreenStreamer
     End Sub
 
     ''' <summary>
-    ''' Per DataReady: reads the length-prefixed NAL data, sends it to every viewer, then sets
-    ''' Consumed so the helper may write the next frame. A helper that exits ends the stream.
+    ''' Per DataReady: reads the length-prefixed NAL data, sets Consumed so the helper may write the
+    ''' next frame, then sends the data to every viewer; a failed send is logged and the pump goes
+    ''' on. A helper that exits ends the stream.
     ''' </summary>
     Private Sub Pump(ipc As VideoIpcHandles, helper As Process, token As CancellationToken)
         Try
@@ -110,14 +114,18 @@ Friend Class ScreenStreamer
                     Dim length = view.ReadInt32(0)
                     Dim nal(length - 1) As Byte
                     view.ReadArray(4, nal, 0, length)
+                    ipc.ConsumedHandle.Set()
                     Dim viewers As String()
                     SyncLock _lock
                         viewers = _viewers.ToArray()
                     End SyncLock
                     For Each v In viewers
-                        _hub.InvokeAsync("ScreenFrame", v, nal).Wait()
+                        Try
+                            _hub.InvokeAsync("ScreenFrame", v, nal).Wait()
+                        Catch ex As Exception
+                            Program.InternalLog($"[Stream] ScreenFrame to {v} failed: {ex.GetBaseException().Message}")
+                        End Try
                     Next
-                    ipc.ConsumedHandle.Set()
                 End While
             End Using
         Catch ex As Exception When Not token.IsCancellationRequested

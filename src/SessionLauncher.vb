@@ -4,7 +4,7 @@ Imports System.Text
 
 ''' <summary>
 ''' Desktop and session helpers of the Session 0 agent: which desktop receives input now, and
-''' starting a process on a user's desktop with that user's token.
+''' starting a process in a session's interactive desktop with the agent's own token.
 ''' </summary>
 ''' <remarks>
 ''' OpenInputDesktop, GetUserObjectInformationW and CloseDesktop are declared here once and
@@ -17,7 +17,7 @@ Module SessionLauncher
     Private Const MAXIMUM_ALLOWED As UInteger = &H2000000UI
     Private Const SecurityImpersonation As Integer = 2   ' SECURITY_IMPERSONATION_LEVEL
     Private Const TokenPrimary As Integer = 1            ' TOKEN_TYPE
-    Private Const CREATE_UNICODE_ENVIRONMENT As UInteger = &H400UI
+    Private Const TokenSessionId As Integer = 12         ' TOKEN_INFORMATION_CLASS
     Private Const CREATE_NO_WINDOW As UInteger = &H8000000UI
 
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
@@ -65,21 +65,14 @@ Module SessionLauncher
     Private Function GetUserObjectInformationW(hObj As IntPtr, nIndex As Integer, pvInfo As Byte(), nLength As UInteger, ByRef lpnLengthNeeded As UInteger) As Boolean
     End Function
 
-    <DllImport("wtsapi32.dll", SetLastError:=True)>
-    Private Function WTSQueryUserToken(sessionId As UInteger, ByRef phToken As IntPtr) As Boolean
-    End Function
-
     <DllImport("advapi32.dll", SetLastError:=True)>
     Private Function DuplicateTokenEx(hExistingToken As IntPtr, dwDesiredAccess As UInteger, lpTokenAttributes As IntPtr,
                                       impersonationLevel As Integer, tokenType As Integer, ByRef phNewToken As IntPtr) As Boolean
     End Function
 
-    <DllImport("userenv.dll", SetLastError:=True)>
-    Private Function CreateEnvironmentBlock(ByRef lpEnvironment As IntPtr, hToken As IntPtr, bInherit As Boolean) As Boolean
-    End Function
-
-    <DllImport("userenv.dll", SetLastError:=True)>
-    Private Function DestroyEnvironmentBlock(lpEnvironment As IntPtr) As Boolean
+    <DllImport("advapi32.dll", SetLastError:=True)>
+    Private Function SetTokenInformation(hToken As IntPtr, tokenInformationClass As Integer, ByRef tokenInformation As Integer,
+                                         tokenInformationLength As Integer) As Boolean
     End Function
 
     ''' <summary>
@@ -130,28 +123,12 @@ Module SessionLauncher
     End Function
 
     ''' <summary>
-    ''' The SID of the user logged on in WTS session <paramref name="sessionId"/>, from the
-    ''' session's token. Throws Win32Exception when the token cannot be had.
-    ''' </summary>
-    Public Function GetSessionUserSid(sessionId As Integer) As Security.Principal.SecurityIdentifier
-        Dim userToken As IntPtr = IntPtr.Zero
-        If Not WTSQueryUserToken(CUInt(sessionId), userToken) Then
-            Throw New Win32Exception(Marshal.GetLastWin32Error(), $"WTSQueryUserToken(session {sessionId}) failed")
-        End If
-        Try
-            Using identity As New Security.Principal.WindowsIdentity(userToken)
-                Return identity.User
-            End Using
-        Finally
-            CloseHandle(userToken)
-        End Try
-    End Function
-
-    ''' <summary>
-    ''' Starts <paramref name="commandLine"/> in WTS session <paramref name="sessionId"/> as the
-    ''' user logged on there, on that session's "winsta0\default" desktop, with the user's own
-    ''' environment block and no console window. The caller must be LocalSystem
-    ''' (WTSQueryUserToken needs SE_TCB_NAME).
+    ''' Starts <paramref name="commandLine"/> in WTS session <paramref name="sessionId"/> with a
+    ''' primary copy of the agent's own (LocalSystem) token moved into that session, on its
+    ''' "winsta0\default" desktop, with the agent's environment and no console window. So the
+    ''' helper can open the Winlogon desktop, capture the login screen when nobody is logged on,
+    ''' and write to the agent's log. The caller must be LocalSystem (setting TokenSessionId needs
+    ''' SE_TCB_NAME).
     ''' </summary>
     ''' <param name="sessionId">A session id as WtsSessionFinder.FindCaptureSession returns it.</param>
     ''' <param name="commandLine">Full command line, executable path quoted when it has spaces.</param>
@@ -163,29 +140,24 @@ Module SessionLauncher
     Public Function LaunchInUserSession(sessionId As Integer, commandLine As String) As Process
         If sessionId < 0 Then Throw New ArgumentOutOfRangeException(NameOf(sessionId), sessionId, "No user session to launch into")
 
-        Dim userToken As IntPtr = IntPtr.Zero
         Dim primaryToken As IntPtr = IntPtr.Zero
-        Dim envBlock As IntPtr = IntPtr.Zero
         Dim pi As New PROCESS_INFORMATION()
         Try
-            If Not WTSQueryUserToken(CUInt(sessionId), userToken) Then
-                Throw New Win32Exception(Marshal.GetLastWin32Error(), $"WTSQueryUserToken(session {sessionId}) failed")
-            End If
-            ' CreateProcessAsUser needs a primary token; WTSQueryUserToken's token is duplicated
-            ' into one.
-            If Not DuplicateTokenEx(userToken, MAXIMUM_ALLOWED, IntPtr.Zero, SecurityImpersonation, TokenPrimary, primaryToken) Then
-                Throw New Win32Exception(Marshal.GetLastWin32Error(), "DuplicateTokenEx failed")
-            End If
-            ' The user's own variables (USERPROFILE, TEMP ...) rather than the service's.
-            If Not CreateEnvironmentBlock(envBlock, primaryToken, False) Then
-                Throw New Win32Exception(Marshal.GetLastWin32Error(), "CreateEnvironmentBlock failed")
+            ' CreateProcessAsUser needs a primary token, and this copy's session id can be changed.
+            Using self = Security.Principal.WindowsIdentity.GetCurrent()
+                If Not DuplicateTokenEx(self.Token, MAXIMUM_ALLOWED, IntPtr.Zero, SecurityImpersonation, TokenPrimary, primaryToken) Then
+                    Throw New Win32Exception(Marshal.GetLastWin32Error(), "DuplicateTokenEx failed")
+                End If
+            End Using
+            If Not SetTokenInformation(primaryToken, TokenSessionId, sessionId, 4) Then
+                Throw New Win32Exception(Marshal.GetLastWin32Error(), $"SetTokenInformation(TokenSessionId {sessionId}) failed")
             End If
 
             Dim si As New STARTUPINFO()
             si.cb = Marshal.SizeOf(Of STARTUPINFO)()
             si.lpDesktop = "winsta0\default"
             If Not CreateProcessAsUserW(primaryToken, Nothing, New StringBuilder(commandLine), IntPtr.Zero, IntPtr.Zero, False,
-                                        CREATE_UNICODE_ENVIRONMENT Or CREATE_NO_WINDOW, envBlock, Nothing, si, pi) Then
+                                        CREATE_NO_WINDOW, IntPtr.Zero, Nothing, si, pi) Then
                 Throw New Win32Exception(Marshal.GetLastWin32Error(), "CreateProcessAsUserW failed")
             End If
 
@@ -198,9 +170,7 @@ Module SessionLauncher
         Finally
             If pi.hThread <> IntPtr.Zero Then CloseHandle(pi.hThread)
             If pi.hProcess <> IntPtr.Zero Then CloseHandle(pi.hProcess)
-            If envBlock <> IntPtr.Zero Then DestroyEnvironmentBlock(envBlock)
             If primaryToken <> IntPtr.Zero Then CloseHandle(primaryToken)
-            If userToken <> IntPtr.Zero Then CloseHandle(userToken)
         End Try
     End Function
 

@@ -108,7 +108,7 @@ Friend NotInheritable Class VideoIpcHandles
     ''' call gets its own.  Only <paramref name="userSid"/> is granted access by the objects'
     ''' DACLs; the creator keeps working through the handles returned here.
     ''' </summary>
-    ''' <param name="userSid">User of the session the video engine helper runs in.</param>
+    ''' <param name="userSid">Account the video engine helper runs as (the agent's own).</param>
     ''' <remarks>
     ''' All events are auto-reset.  Consumed starts signalled: nothing is unread yet, so the
     ''' helper may write its first frame at once.  Win32 failures propagate to the caller
@@ -148,8 +148,8 @@ Friend NotInheritable Class VideoIpcHandles
 
     ''' <summary>
     ''' CreateFileMappingW with the BuildSd descriptor, the returned handle wrapped as a
-    ''' MemoryMappedFile.  The handle is wrapped rather than reopened by name, because the DACL
-    ''' grants only the user: opening by name would be denied to the creating service account.
+    ''' MemoryMappedFile.  The handle is wrapped rather than reopened by name, so the creator needs
+    ''' no access of its own through the DACL.
     ''' </summary>
     Private Shared Function CreateMmf(name As String, userSid As SecurityIdentifier) As MemoryMappedFile
         Dim sd = BuildSd(userSid)

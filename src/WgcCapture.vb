@@ -84,15 +84,12 @@ Public Class WgcCapture
         Using frame
             _lastPresentTime = frame.SystemRelativeTime.Ticks
             _lastAccumulatedFrames = 1
+            ' The wrapper takes over the reference FromManaged returned and releases it on Dispose.
             Dim surfacePtr As IntPtr = MarshalInterface(Of Windows.Graphics.DirectX.Direct3D11.IDirect3DSurface).FromManaged(frame.Surface)
-            Try
-                Using access As IDirect3DDxgiInterfaceAccess = ComObject.As(Of IDirect3DDxgiInterfaceAccess)(surfacePtr),
-                      texture As ID3D11Texture2D = access.GetInterface(Of ID3D11Texture2D)()
-                    DxgiCapture.ReadBack(_device, _context, texture, _staging, bgraBytes, _width, _height)
-                End Using
-            Finally
-                Marshal.Release(surfacePtr)
-            End Try
+            Using access As IDirect3DDxgiInterfaceAccess = ComObject.As(Of IDirect3DDxgiInterfaceAccess)(surfacePtr),
+                  texture As ID3D11Texture2D = access.GetInterface(Of ID3D11Texture2D)()
+                DxgiCapture.ReadBack(_device, _context, texture, _staging, bgraBytes, _width, _height)
+            End Using
         End Using
         Return True
     End Function

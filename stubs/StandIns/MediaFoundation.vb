@@ -189,6 +189,13 @@ Namespace Vortice.MediaFoundation
         Private Sub New()
         End Sub
 
+        ''' <summary>The transform's COM pointer; HwH264Encoder asks it for ICodecAPI.</summary>
+        Public ReadOnly Property NativePointer As IntPtr
+            Get
+                Throw MediaFactory.NotHere()
+            End Get
+        End Property
+
         Public ReadOnly Property Attributes As IMFAttributes
             Get
                 Throw MediaFactory.NotHere()
