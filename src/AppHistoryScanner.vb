@@ -220,16 +220,19 @@ Public Module AppHistoryScanner
                 .RedirectStandardOutput = True,
                 .RedirectStandardError = True
             })
-                ' Drain pipes BEFORE WaitForExit so the child does not block on a
-                ' full stdout buffer (esentutl writes a progress bar + banner).
-                stdOut = proc.StandardOutput.ReadToEnd()
-                stdErr = proc.StandardError.ReadToEnd()
+                ' Both pipes drain in the background while WaitForExit runs, so the child does
+                ' not block on a full buffer (esentutl writes a progress bar + banner) and the
+                ' timeout still applies.
+                Dim outTask = proc.StandardOutput.ReadToEndAsync()
+                Dim errTask = proc.StandardError.ReadToEndAsync()
                 If Not proc.WaitForExit(timeoutMs) Then
                     Try : proc.Kill() : Catch : End Try
                     ' On timeout exitCode keeps the caller's initial value. Callers must test the
                     ' returned string before exitCode.
                     Return "timed out after " & timeoutMs & "ms"
                 End If
+                stdOut = outTask.Result
+                stdErr = errTask.Result
                 exitCode = proc.ExitCode
                 L($"[AppHistory/SRUM]   exit={exitCode} out='{Snip(stdOut)}' err='{Snip(stdErr)}'")
             End Using

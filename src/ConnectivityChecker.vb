@@ -152,8 +152,9 @@ Public Module ConnectivityChecker
             Try : proc.Dispose() : Catch : End Try
             Dim c As CancellationTokenSource = Nothing
             ' Removes the job's entry when the run ends, so a later Cancel for this id finds
-            ' nothing and does nothing.
-            If _jobs.TryRemove(jobId, c) Then
+            ' nothing and does nothing. An entry that a newer run with this id registered is left
+            ' alone.
+            If _jobs.TryGetValue(jobId, c) AndAlso c.Token = ct AndAlso _jobs.TryRemove(New KeyValuePair(Of String, CancellationTokenSource)(jobId, c)) Then
                 Try : c.Dispose() : Catch : End Try
             End If
         End Try

@@ -29,8 +29,8 @@ Public Module DefenderManager
                         New ObjectQuery("SELECT ThreatID, Resources FROM MSFT_MpThreatDetection"))
                     For Each item As ManagementObject In searcher.Get()
                         Using item
-                            Dim threatId As Long = ReadInt(item, "ThreatID")
-                            ' ReadInt returns 0 for a missing or unparseable ID, so 0 cannot key
+                            Dim threatId As Long = ReadLong(item, "ThreatID")
+                            ' ReadLong returns 0 for a missing or unparseable ID, so 0 cannot key
                             ' the join and is skipped. Threats with ID 0 therefore get no paths.
                             If threatId = 0 Then Continue For
                             Dim paths As HashSet(Of String) = Nothing
@@ -65,7 +65,7 @@ Public Module DefenderManager
                     New ObjectQuery("SELECT * FROM MSFT_MpThreat"))
                 For Each item As ManagementObject In searcher.Get()
                     Using item
-                        Dim tid As Long = ReadInt(item, "ThreatID")
+                        Dim tid As Long = ReadLong(item, "ThreatID")
                         Dim matchedPaths As String = ""
                         Dim ph As HashSet(Of String) = Nothing
                         If detectionsByThreatId.TryGetValue(tid, ph) AndAlso ph.Count > 0 Then
@@ -630,8 +630,10 @@ Public Module DefenderManager
             }
             Using proc = Process.Start(psi)
                 If proc Is Nothing Then Return False
-                Dim stdout As String = proc.StandardOutput.ReadToEnd()
-                Dim stderr As String = proc.StandardError.ReadToEnd()
+                ' Both pipes drain in the background, so a full stderr buffer cannot block the
+                ' child and the 15 s timeout still applies.
+                Dim outTask = proc.StandardOutput.ReadToEndAsync()
+                Dim errTask = proc.StandardError.ReadToEndAsync()
                 ' Kill(True) ends the whole process tree. A failure to kill, such as the process
                 ' having just exited, is ignored.
                 If Not proc.WaitForExit(15000) Then
@@ -642,6 +644,8 @@ Public Module DefenderManager
                     AgentLog("[Defender] PowerShell Get-MpComputerStatus timed out")
                     Return False
                 End If
+                Dim stdout As String = outTask.Result
+                Dim stderr As String = errTask.Result
                 ' A non-zero exit or empty output returns False, leaving the WMI results and any
                 ' WMI error message in place.
                 If proc.ExitCode <> 0 OrElse String.IsNullOrWhiteSpace(stdout) Then
@@ -757,6 +761,14 @@ Public Module DefenderManager
             Dim n As Integer
             Return If(Integer.TryParse(v.ToString(), n), n, 0)
         End Try
+    End Function
+
+    ''' <summary>ReadInt for 64-bit values such as ThreatID, which often exceed the Integer range.</summary>
+    Private Function ReadLong(obj As ManagementObject, name As String) As Long
+        Dim v = obj(name)
+        If v Is Nothing Then Return 0
+        Dim n As Long
+        Return If(Long.TryParse(v.ToString(), n), n, 0)
     End Function
 
     Private Function ReadString(obj As ManagementObject, name As String) As String

@@ -375,17 +375,18 @@ Public Module DiskAnalyzer
             Try
                 ' If the timestamp can't be read, Modified stays MinValue and is later sent as
                 ' null.
-                newSubtree.Modified = Directory.GetLastWriteTime(folderPath)
+                newSubtree.Modified = Directory.GetLastWriteTime(oldNode.FullPath())
             Catch
             End Try
 
-            ' The walk fills a detached node whose Parent is Nothing and runs outside
+            ' The walk starts at the resolved node's own path, so "" or "C:" for the root walks
+            ' the drive root. It fills a detached node whose Parent is Nothing and runs outside
             ' _cacheLock. Readers of the cache keep seeing the old subtree and totals until
             ' the splice below. Both heaps are passed as Nothing; the top-N lists are rebuilt
             ' after the splice. A fresh ScanStats makes progress counts start from zero for
             ' this folder.
             Try
-                WalkSubtreeInto(newSubtree, folderPath, cts.Token, onProgress _
+                WalkSubtreeInto(newSubtree, oldNode.FullPath(), cts.Token, onProgress _
                                 , topFiles:=Nothing, topFolders:=Nothing, stats:=New ScanStats())
             Catch ex As OperationCanceledException
                 detail.ErrorMessage = "Refresh cancelled."

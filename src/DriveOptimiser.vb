@@ -132,7 +132,9 @@ Public Module DriveOptimiser
             Catch
             End Try
             Dim ds As CancellationTokenSource = Nothing
-            If _jobs.TryRemove(jobId, ds) Then
+            ' Only this run's own entry is removed; one that a newer run with this id registered
+            ' stays, so Cancel can still stop that run.
+            If _jobs.TryGetValue(jobId, ds) AndAlso ds.Token = ct AndAlso _jobs.TryRemove(New KeyValuePair(Of String, CancellationTokenSource)(jobId, ds)) Then
                 Try : ds.Dispose() : Catch : End Try
             End If
         End Try
@@ -211,7 +213,8 @@ Public Module DriveOptimiser
         sb.AppendLine("Write-Output 'All drives processed.'")
 
         Dim baseDir = Path.GetFullPath(Path.GetTempPath())
-        Dim scriptFile = Path.GetFullPath(Path.Combine(baseDir, $"rc_driveopt_{jobId}.ps1"))
+        ' Each run gets its own file, so a finishing run with the same id deletes only its own.
+        Dim scriptFile = Path.GetFullPath(Path.Combine(baseDir, $"rc_driveopt_{jobId}_{Guid.NewGuid():N}.ps1"))
         ' A job id with separators or ".." would resolve outside the temp directory; throwing here
         ' is caught by the caller and reported as a staging failure.
         If Not String.Equals(Path.GetDirectoryName(scriptFile),

@@ -52,8 +52,8 @@ Partial Public NotInheritable Class HwH264Encoder
     Private Shared ReadOnly MFT_TRANSFORM_CLSID_Attribute As New Guid("6821c42b-65a4-4e82-99bc-9a88205ecd0c")
 
     Private Const MFT_ENUM_FLAG_SYNCMFT As UInteger = &H1
-    Private Const MFT_ENUM_FLAG_HARDWARE As UInteger = &H2
-    Private Const MFT_ENUM_FLAG_ASYNCMFT As UInteger = &H20
+    Private Const MFT_ENUM_FLAG_ASYNCMFT As UInteger = &H2
+    Private Const MFT_ENUM_FLAG_HARDWARE As UInteger = &H4
     Private Const MFT_ENUM_FLAG_SORTANDFILTER As UInteger = &H40
 
     ' HRESULT constants for ProcessOutput special conditions
@@ -735,7 +735,7 @@ Partial Public NotInheritable Class HwH264Encoder
         ' Encoders can emit several output samples per input frame once the
         ' pipeline is warm.  DrainOutput collects them until ProcessOutput returns
         ' MF_E_TRANSFORM_NEED_MORE_INPUT, with a 64-iteration safety cap.
-        If Not isKeyFrame Then DrainOutput(dest)
+        DrainOutput(dest)
 
     End Sub
 

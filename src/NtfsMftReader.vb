@@ -39,6 +39,7 @@ Public Module NtfsMftReader
     Private Const NS_WIN32_DOS As Byte = 3
 
     Private Const ROOT_MFT_INDEX As Integer = 5
+    Private Const NTFS_FIXUP_STRIDE As Integer = 512
 
     ' =========================================================================
     ' Internal structures
@@ -309,11 +310,12 @@ Public Module NtfsMftReader
 
                 Case ATTR_STANDARD_INFO
                     If Not nonResidentFlag Then
-                        ' Timestamp at offset 24 of the attribute content
+                        ' Modification time at offset 8 of the attribute content
                         Dim contentOffset As UShort = BitConverter.ToUInt16(rec, attrOffset + 20)
                         Dim contentStart As Integer = attrOffset + contentOffset
-                        ' This is the 8-byte FILETIME at content offset 24 of the attribute.
-                        creationTime = BitConverter.ToInt64(rec, contentStart + 24)
+                        ' This is the 8-byte FILETIME at content offset 8 of the attribute (0 is
+                        ' creation, 16 the record change, 24 last access); it becomes Modified.
+                        creationTime = BitConverter.ToInt64(rec, contentStart + 8)
                     End If
 
                 Case ATTR_DATA
@@ -390,18 +392,20 @@ Public Module NtfsMftReader
         If usaCount < 2 Then Return False
         If usaOffset + usaCount * 2 > rec.Length Then Return False
 
-        ' The first array entry is the check value itself, so a 1024-byte record on 512-byte
-        ' sectors has usaCount 3 and two sectors to restore.
+        ' The first array entry is the check value itself, so a 1024-byte record has usaCount 3
+        ' and two 512-byte blocks to restore.
         Dim numSectors = usaCount - 1
-        If numSectors * bytesPerSector > rec.Length Then Return False
+        ' NTFS protects every 512-byte block, whatever the volume's sector size, so the stride
+        ' is fixed; on a 4096-byte-sector volume a 4096-byte record has usaCount 9.
+        If numSectors * NTFS_FIXUP_STRIDE > rec.Length Then Return False
 
         Dim usa0 = rec(usaOffset)
         Dim usa1 = rec(usaOffset + 1)
 
         For i As Integer = 0 To numSectors - 1
-            ' The last two bytes of each sector hold the update sequence number on disk. With
-            ' 512-byte sectors these are offsets 510 and 1022 of a 1024-byte record.
-            Dim sectorEnd = (i + 1) * bytesPerSector - 2
+            ' The last two bytes of each 512-byte block hold the update sequence number on disk;
+            ' these are offsets 510 and 1022 of a 1024-byte record.
+            Dim sectorEnd = (i + 1) * NTFS_FIXUP_STRIDE - 2
             ' A mismatch means the sector was not written together with the rest of the record, so
             ' the whole record is rejected.
             If rec(sectorEnd) <> usa0 OrElse rec(sectorEnd + 1) <> usa1 Then Return False

@@ -22,6 +22,9 @@ Friend Class SecureDesktopWatcher
 
         _cts = New CancellationTokenSource()
         Dim token = _cts.Token
+        ' Each loop keeps its own baseline, so a loop still finishing after Stop or a restart
+        ' neither compares against the cleared field nor overwrites the new loop's baseline.
+        Dim lastDesktop = _lastDesktop
 
         Task.Run(Async Function()
                      While Not token.IsCancellationRequested
@@ -48,8 +51,8 @@ Friend Class SecureDesktopWatcher
                              Dim currentDesktop = SessionLauncher.GetActiveDesktopName()
                              ' Empty names are ignored, and names differing only in case count as
                              ' the same desktop.
-                             If Not String.IsNullOrEmpty(currentDesktop) AndAlso Not currentDesktop.Equals(_lastDesktop, StringComparison.OrdinalIgnoreCase) Then
-                                 _lastDesktop = currentDesktop
+                             If Not String.IsNullOrEmpty(currentDesktop) AndAlso Not currentDesktop.Equals(lastDesktop, StringComparison.OrdinalIgnoreCase) Then
+                                 lastDesktop = currentDesktop
                                  ' Raised on a thread-pool thread, not the UI thread.
                                  RaiseEvent DesktopChanged(currentDesktop)
                              End If

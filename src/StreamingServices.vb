@@ -37,6 +37,7 @@ Public Class VP8RtpHeader
     Public Property PartitionId As Integer ' From VP8 payload descriptor
     Public Property StartOfPartition As Boolean ' S bit
     Public Property KeyFrame As Boolean ' Whether this is a keyframe
+    Public Property PayloadOffset As Integer ' First byte after the payload descriptor
 End Class
 
 ''' <summary>
@@ -88,10 +89,15 @@ Public Class VP8RtpParser
                     index += 1
                 End If
             End If
+            ' Skip TL0PICIDX (L bit) and the TID/Y/KEYIDX byte (T or K bit) if present
+            If (extByte And &H40) <> 0 Then index += 1
+            If (extByte And &H30) <> 0 Then index += 1
             
             ' VP8 is always TL0 (base layer) in our implementation
             header.PartitionId = 0
         End If
+        
+        header.PayloadOffset = index
         
         ' Detect keyframe: S bit set AND PartitionId=0 AND N bit clear
         keyFrame = (header.StartOfPartition AndAlso header.PartitionId = 0 AndAlso Not nonReference)
@@ -131,17 +137,18 @@ Public Class VP8Reassembler
         
         ' Check if packet has keyframe marker
         Dim keyFrame As Boolean = False
-        VP8RtpParser.ParseVP8PayloadDescriptor(payload, keyFrame)
+        Dim header = VP8RtpParser.ParseVP8PayloadDescriptor(payload, keyFrame)
         If keyFrame Then
             _hasKeyFrame = True
         End If
         
-        ' Add packet to buffer
-        Dim packetCopy As Byte() = New Byte(payload.Length - 1) {}
+        ' Add the VP8 data after the payload descriptor to the buffer
+        Dim offset As Integer = Math.Min(header.PayloadOffset, payload.Length)
+        Dim packetCopy As Byte() = New Byte(payload.Length - offset - 1) {}
         ' Copied so the caller can reuse its receive buffer after the call.
-        Array.Copy(payload, packetCopy, payload.Length)
+        Array.Copy(payload, offset, packetCopy, 0, packetCopy.Length)
         _buffer.Add(packetCopy)
-        _totalLength += payload.Length
+        _totalLength += packetCopy.Length
     End Sub
     
     ''' <summary>
@@ -161,7 +168,7 @@ Public Class VP8Reassembler
         ' Successful reassembly
         Dim frame As Byte() = New Byte(_totalLength - 1) {}
         Dim offset As Integer = 0
-        ' Packets are joined whole, in the order they were added.
+        ' The packets' VP8 data is joined in the order it was added.
         For Each packet In _buffer
             Array.Copy(packet, 0, frame, offset, packet.Length)
             offset += packet.Length

@@ -414,22 +414,19 @@ Module VideoEngineHost
                 ' Periodically re-check the system default desktop.
                 If missedFrames > 0 AndAlso missedFrames Mod 30 = 0 Then
                     Dim switchOutcome = _desktopMgr.SwitchToCurrentDesktop()
-                    ' Two distinct rebuild triggers:
-                    '   1. Desktop actually changed (UAC, lock screen, RDP session swap) →
-                    '      rebuild so DXGI lands on the new desktop.
-                    '   2. Capture has stalled for 60+ consecutive missed frames after
-                    '      frames were already flowing.
-                    If switchOutcome = SwitchResult.Switched OrElse (missedFrames >= 60 AndAlso frameCount > 0) Then
-                        Dim reason As String = If(switchOutcome = SwitchResult.Switched,
-                            $"desktop changed to '{_desktopMgr.CurrentDesktopName}'",
-                            $"stale DXGI after {missedFrames} missed frames (same desktop '{_desktopMgr.CurrentDesktopName}')")
+                    ' The desktop actually changed (UAC, lock screen, RDP session swap) →
+                    ' rebuild so DXGI lands on the new desktop. Missed frames alone are no
+                    ' reason: a static desktop sends none, and a capture that stalls after
+                    ' frames flowed is left to the staleness watchdog below.
+                    If switchOutcome = SwitchResult.Switched Then
+                        Dim reason As String = $"desktop changed to '{_desktopMgr.CurrentDesktopName}'"
                         Program.InternalLog($"[VideoEngine] {reason} — hard reset DXGI pipeline")
                         HardResetCapture(capture, encoder, dxgiOutputIndex, fps, bitrateKbps, preferHardware, missedFrames, frameCount,
                                          useWgcFallback)
                         Continue While
                     End If
-                    ' Same desktop, not stale yet — DWM may just be slow on a static
-                    ' scene.  Fall through to the normal GetNextFrame call.
+                    ' Same desktop — DWM may just be slow on a static scene.  Fall
+                    ' through to the normal GetNextFrame call.
                 End If
 
                 ' Rebuild the capture if a previous reset left it empty.

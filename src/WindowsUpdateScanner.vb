@@ -317,8 +317,9 @@ Public Module WindowsUpdateScanner
 
     ''' <summary>
     ''' Parses winget's ASCII upgrade table by fixed column slices. The
-    ''' separator line (all '-' plus spaces) defines the column boundaries
-    ''' from its dash runs; the header line above it names the columns. Title
+    ''' separator line (all '-' plus spaces) marks the table; the header line
+    ''' above it defines the column boundaries, one at the start of each
+    ''' label, and names the columns. Title
     ''' and ID slices are taken at those boundaries so multi-word names never
     ''' bleed. Output: one MissingUpdate per row, IDs prefixed with "WINGET::".
     ''' </summary>
@@ -344,15 +345,17 @@ Public Module WindowsUpdateScanner
             Return results
         End If
 
-        ' Compute column boundaries from the separator: each dash run is one
-        ' column, starting at the run's offset.
-        Dim sep As String = lines(dashLine)
+        ' Header line sits one line above the separator
+        Dim headerLine As String = lines(dashLine - 1)
+
+        ' Compute column boundaries from the header line: winget's separator is one unbroken dash
+        ' run, so each label is one column, starting at the label's offset.
         Dim colStarts As New List(Of Integer)()
         Dim cursor As Integer = 0
-        While cursor < sep.Length
-            If sep(cursor) = "-"c Then
+        While cursor < headerLine.Length
+            If headerLine(cursor) <> " "c Then
                 colStarts.Add(cursor)
-                While cursor < sep.Length AndAlso sep(cursor) = "-"c
+                While cursor < headerLine.Length AndAlso headerLine(cursor) <> " "c
                     cursor += 1
                 End While
             Else
@@ -361,12 +364,9 @@ Public Module WindowsUpdateScanner
         End While
 
         If colStarts.Count < 2 Then
-            AgentLog($"WindowsUpdateScanner: only {colStarts.Count} columns in separator — bailing")
+            AgentLog($"WindowsUpdateScanner: only {colStarts.Count} columns in header — bailing")
             Return results
         End If
-
-        ' Header line sits one line above the separator
-        Dim headerLine As String = lines(dashLine - 1)
 
         ' Labels for each column, sliced at the exact column boundaries.
         Dim colLabels As New List(Of String)()
@@ -894,11 +894,14 @@ Public Module WindowsUpdateScanner
             downloader.Updates = updatesToInstall
             Dim dlResult As WUApiLib.IDownloadResult = downloader.Download()
             AgentLog($"WindowsUpdateScanner: WUA download result = {CInt(dlResult.ResultCode)}")
+            ' 4 (orcFailed) and 5 (orcAborted) mean the operation did not complete.
+            If CInt(dlResult.ResultCode) >= 4 Then result.ErrorMessage = $"WUA download ended with result code {CInt(dlResult.ResultCode)}"
 
             Dim installer As WUApiLib.IUpdateInstaller = session.CreateUpdateInstaller()
             installer.Updates = updatesToInstall
             Dim installResult As WUApiLib.IInstallationResult = installer.Install()
             AgentLog($"WindowsUpdateScanner: WUA install result = {CInt(installResult.ResultCode)}, RebootRequired = {installResult.RebootRequired}")
+            If CInt(installResult.ResultCode) >= 4 Then result.ErrorMessage = $"WUA install ended with result code {CInt(installResult.ResultCode)}"
 
             ' Reboot-pending state
             result.RebootRequired = installResult.RebootRequired

@@ -30,6 +30,32 @@ Public Class MachineJobTests
         Assert.StartsWith("Rejected target", rejected(3).GetString())
     End Sub
 
+    ''' <summary>
+    ''' Starts a job, starts it again under the same id while it runs, waits for the first run's
+    ''' cancelled completion, then cancels the id: the second run must end cancelled as well.
+    ''' </summary>
+    Private Sub RestartThenCancel(start As String, startArgs As Object(), cancel As String, complete As String, job As String)
+        _f.Send(start, startArgs)
+        Thread.Sleep(150)
+        _f.Send(start, startArgs)
+        _f.WaitFor(complete, job & """,false,""Cancelled after", 60)
+        _f.Send(cancel, job)
+        Dim deadline = DateTime.UtcNow.AddSeconds(60)
+        Dim done As List(Of String)
+        Do
+            Thread.Sleep(100)
+            done = _f.Snapshot().Where(Function(l) l.StartsWith(complete) AndAlso l.Contains(job)).ToList()
+        Loop Until done.Count = 2 OrElse DateTime.UtcNow > deadline
+        Assert.All(done, Sub(l) Assert.Contains("Cancelled after", l))
+        Assert.Equal(2, done.Count)
+    End Sub
+
+    <Fact>
+    Public Sub A_ping_started_again_under_its_id_can_still_be_cancelled()
+        Dim job = NewId()
+        RestartThenCancel("StartConnectivityCheck", {NewId(), "ping", "127.0.0.1", job}, "CancelConnectivityCheck", "SendConnectivityComplete", job)
+    End Sub
+
     <Fact>
     Public Sub Drive_optimise_trims_the_ssd_defragments_the_hdd_and_completes()
         Dim ctl = NewId(), job = NewId()
@@ -41,6 +67,12 @@ Public Class MachineJobTests
                           "[D:] HDD detected", "[D:]     Files         = 4", "[D:] Defrag complete (HDD)", "All drives processed."}
             _f.WaitFor("SendDriveOptimiseOutput", job & """,""" & line)
         Next
+    End Sub
+
+    <Fact>
+    Public Sub A_drive_optimise_started_again_under_its_id_can_still_be_cancelled()
+        Dim job = NewId()
+        RestartThenCancel("StartDriveOptimise", {NewId(), job}, "CancelDriveOptimise", "SendDriveOptimiseComplete", job)
     End Sub
 
     <Fact>

@@ -36,7 +36,7 @@ Public Class WingetTableTests
 
     <Fact>
     Public Sub RowsOfTheFirstTableBecomeWingetUpdates()
-        Dim sep = Row("----------------------------", "-----------------------", "---------", "---------", "------")
+        Dim sep = New String("-"c, 79)  ' winget's separator: one unbroken dash line under the header
         Dim output = String.Join(vbCrLf, {
             Row("Name", "Id", "Version", "Available", "Source"), sep,
             Row("Mozilla Firefox (x64 en-US)", "Mozilla.Firefox", "120.0", "121.0", "winget"),

@@ -61,17 +61,19 @@ End Class
 
 Public Class VP8Tests
 
+    ' The descriptors go: the last packet's is X + I (7-bit PictureID) + L (TL0PICIDX) + T (TID byte).
     <Fact>
-    Public Sub ReassemblerJoinsCopiesOfThePacketsInArrivalOrder()
+    Public Sub ReassemblerJoinsCopiesOfTheVp8DataAfterEachDescriptorInArrivalOrder()
         Dim r As New VP8Reassembler()
-        Dim p1 = New Byte() {&H0, 1, 2}
+        Dim p1 = New Byte() {&H10, 1, 2}
         r.AddPacket(p1, False)
         r.AddPacket(New Byte() {&H0}, False)
-        r.AddPacket(New Byte() {&H0, 3}, True)
+        r.AddPacket(New Byte() {&H0, 3}, False)
+        r.AddPacket(New Byte() {&H80, &HE0, &H5, &H7, &H40, 4, 5}, True)
         p1(1) = 99
         Dim frame As Byte() = Nothing
         Assert.True(r.TryGetCompleteFrame(frame))
-        Assert.Equal(New Byte() {&H0, 1, 2, &H0, 3}, frame)
+        Assert.Equal(New Byte() {1, 2, 3, 4, 5}, frame)
         Assert.False(r.TryGetCompleteFrame(frame))
         Assert.Null(frame)
     End Sub
