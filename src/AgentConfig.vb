@@ -29,7 +29,6 @@ Public Module AgentConfig
     ' Durable identity store. A moved executable or deleted agent.config must not rotate the
     ' agent into a duplicate device registration, so the GUID is mirrored in HKLM and takes
     ' precedence over the config copy on every Load.
-    ' AGENT-RELATED EDIT - START: registry identity anchor
     Private Const RegKeyPath As String = "SOFTWARE\RemoteControlAgent"
     Private Const RegGuidName As String = "AgentGuid"
 
@@ -78,7 +77,6 @@ Public Module AgentConfig
             Program.InternalLog($"[AgentConfig] registry GUID write failed (non-fatal): {ex.Message}")
         End Try
     End Sub
-    ' AGENT-RELATED EDIT - END
 
     Public ServerUrl As String = DefaultServerUrl
     Public CustomerName As String = Environment.MachineName
@@ -99,7 +97,6 @@ Public Module AgentConfig
     Public TurnUsername As String = String.Empty
     Public TurnPassword As String = String.Empty
 
-    ' AGENT-RELATED EDIT - START: persisted service metadata
     Public ServiceBinaryPath As String = String.Empty
     Public ServiceName As String = String.Empty
 
@@ -113,7 +110,6 @@ Public Module AgentConfig
     ' True  (default) — prefer pwsh 7 where it is installed.
     ' False           — force Windows PowerShell 5.1.
     Public PreferPwsh7 As Boolean = True
-    ' AGENT-RELATED EDIT - END
 
     Public Sub Load()
         Dim registryGuid As String = ReadRegistryGuid()
@@ -205,12 +201,10 @@ Public Module AgentConfig
                     TurnUsername = value
                 Case "turnpassword"
                     TurnPassword = value
-                ' AGENT-RELATED EDIT - START: parse persisted service metadata
                 Case "servicebinarypath"
                     If Not String.IsNullOrWhiteSpace(value) Then ServiceBinaryPath = value
                 Case "servicename"
                     If Not String.IsNullOrWhiteSpace(value) Then ServiceName = value
-                ' AGENT-RELATED EDIT - END
                 Case "tenantid"
                     ' An invalid tenant ID leaves TenantId at its current value.
                     Dim normalized = TenantHelper.NormalizeTenantId(value)
