@@ -37,7 +37,7 @@ Public Module AppHistoryScanner
 
     Public Log As Action(Of String) = Nothing
 
-    Private Sub L(s As String)
+    Private Sub LogLine(s As String)
         Try
             Log?.Invoke(s)
         Catch
@@ -63,21 +63,21 @@ Public Module AppHistoryScanner
 
     Public Function GetAppHistory() As AppHistoryResult
         Dim res As New AppHistoryResult()
-        L("[AppHistory/SRUM] === enumeration begin ===")
+        LogLine("[AppHistory/SRUM] === enumeration begin ===")
 
         Dim waited As Boolean = False
         ' Try without waiting first, so the usual uncontended call neither waits nor logs. The
         ' flag only drives the log line after the wait.
         If Not _extractionGate.Wait(0) Then
             waited = True
-            L($"[AppHistory/SRUM] another extraction in progress — waiting up to {ExtractionWaitMs}ms")
+            LogLine($"[AppHistory/SRUM] another extraction in progress — waiting up to {ExtractionWaitMs}ms")
             If Not _extractionGate.Wait(ExtractionWaitMs) Then
                 res.Error = "App History extraction already in progress on this agent — please retry in a moment."
-                L("[AppHistory/SRUM] " & res.Error)
+                LogLine("[AppHistory/SRUM] " & res.Error)
                 Return res
             End If
         End If
-        If waited Then L("[AppHistory/SRUM] gate acquired after wait")
+        If waited Then LogLine("[AppHistory/SRUM] gate acquired after wait")
         Try
             Return GetAppHistoryInternal(res)
         Finally
@@ -88,7 +88,7 @@ Public Module AppHistoryScanner
     Private Function GetAppHistoryInternal(ByVal res As AppHistoryResult) As AppHistoryResult
         If Not IO.File.Exists(SRUM_DB_PATH) Then
             res.Error = $"SRUM database not found at {SRUM_DB_PATH}"
-            L("[AppHistory/SRUM] " & res.Error)
+            LogLine("[AppHistory/SRUM] " & res.Error)
             Return res
         End If
 
@@ -104,11 +104,11 @@ Public Module AppHistoryScanner
             ' 1. Snapshot the live file. esentutl /y /vss copies it through a
             '    volume shadow copy, so the locked live file is never opened
             '    directly.
-            L("[AppHistory/SRUM] path=ESENT (snapshot+conditional repair+read)")
+            LogLine("[AppHistory/SRUM] path=ESENT (snapshot+conditional repair+read)")
             Dim snapErr = SnapshotSrumDb(snapPath)
             If Not String.IsNullOrEmpty(snapErr) Then
                 res.Error = "SRUM snapshot failed: " & snapErr
-                L("[AppHistory/SRUM] " & res.Error)
+                LogLine("[AppHistory/SRUM] " & res.Error)
                 Return res
             End If
 
@@ -123,7 +123,7 @@ Public Module AppHistoryScanner
             '        recovery enabled at step 3.
             '      * /p errors on the snapshot → full stop. DO NOT read.
             Dim shutdownState = GetShutdownState(snapPath)
-            L($"[AppHistory/SRUM] snapshot shutdown state: {shutdownState}")
+            LogLine($"[AppHistory/SRUM] snapshot shutdown state: {shutdownState}")
             ' This is a substring test, so only "Dirty Shutdown", or an Unknown(...) text that
             ' happens to carry that word, leads to repair. Clean and every other Unknown go
             ' straight to the read.
@@ -131,21 +131,21 @@ Public Module AppHistoryScanner
                 Dim repairErr = RepairSnapshot(snapPath)
                 If Not String.IsNullOrEmpty(repairErr) Then
                     res.Error = "SRUM repair failed (dirty snapshot, esentutl /p): " & repairErr
-                    L("[AppHistory/SRUM] " & res.Error)
+                    LogLine("[AppHistory/SRUM] " & res.Error)
                     Return res
                 End If
                 ' This is logged only. The read runs whatever the post-repair state is.
                 Dim postRepairState = GetShutdownState(snapPath)
-                L($"[AppHistory/SRUM] post-repair shutdown state: {postRepairState}")
+                LogLine($"[AppHistory/SRUM] post-repair shutdown state: {postRepairState}")
             End If
 
             ' 3. Read. Any error is surfaced in the result.
             Try
                 ReadSnapshot(snapPath, res)
-                L($"[AppHistory/SRUM] read OK — entries={res.Entries.Count}")
+                LogLine($"[AppHistory/SRUM] read OK — entries={res.Entries.Count}")
             Catch ex As Exception
                 res.Error = "SRUM read failed: " & ex.Message
-                L("[AppHistory/SRUM] " & res.Error)
+                LogLine("[AppHistory/SRUM] " & res.Error)
             End Try
         Finally
             ' The ESENT instance may hold file handles briefly after Dispose.
@@ -164,7 +164,7 @@ Public Module AppHistoryScanner
             Next
         End Try
 
-        L($"[AppHistory/SRUM] === done, {res.Entries.Count} entries, since={res.SinceUtc}, err='{res.Error}' ===")
+        LogLine($"[AppHistory/SRUM] === done, {res.Entries.Count} entries, since={res.SinceUtc}, err='{res.Error}' ===")
         Return res
     End Function
 
@@ -207,13 +207,13 @@ Public Module AppHistoryScanner
         ' Any exception becomes the returned text, so callers see every failure as a non-empty
         ' string and never as a throw.
         Try
-            Dim innerPath = EsentutlPath()
-            If Not IO.File.Exists(innerPath) Then
+            Dim exePath = EsentutlPath()
+            If Not IO.File.Exists(exePath) Then
                 Return "esentutl.exe not found"
             End If
-            L($"[AppHistory/SRUM] running: esentutl {args}")
+            LogLine($"[AppHistory/SRUM] running: esentutl {args}")
             Using proc = Process.Start(New ProcessStartInfo With {
-                .FileName = innerPath,
+                .FileName = exePath,
                 .Arguments = args,
                 .UseShellExecute = False,
                 .CreateNoWindow = True,
@@ -234,7 +234,7 @@ Public Module AppHistoryScanner
                 stdOut = outTask.Result
                 stdErr = errTask.Result
                 exitCode = proc.ExitCode
-                L($"[AppHistory/SRUM]   exit={exitCode} out='{Snip(stdOut)}' err='{Snip(stdErr)}'")
+                LogLine($"[AppHistory/SRUM]   exit={exitCode} out='{Snip(stdOut)}' err='{Snip(stdErr)}'")
             End Using
             ' "" only means esentutl ran and exited. A non-zero exit code is still left for the
             ' caller to judge.
@@ -348,13 +348,13 @@ Public Module AppHistoryScanner
             ' Add returns False for a key already seen, which keeps repeated bad rows from
             ' flooding the log.
             If SkippedCols.Add(key) Then
-                L($"[AppHistory/SRUM] skipping incompatible column {key}")
+                LogLine($"[AppHistory/SRUM] skipping incompatible column {key}")
             End If
             TablePartial.Add(tbl)
         End Sub
         Public Sub NoteError(tbl As String, col As String, msg As String)
             Dim key = $"{tbl}.{col}!{msg}"
-            If SkippedCols.Add(key) Then L($"[AppHistory/SRUM] read error {key}")
+            If SkippedCols.Add(key) Then LogLine($"[AppHistory/SRUM] read error {key}")
             TablePartial.Add(tbl)
         End Sub
     End Class
@@ -368,10 +368,10 @@ Public Module AppHistoryScanner
             ' the retry; any other error, or a failure in the retry, reaches the caller's catch.
             ReadSnapshotCore(dbPath, recovery:=False, res)
         Catch ex As EsentDatabaseDirtyShutdownException
-            L("[AppHistory/SRUM] dirty shutdown — retrying with recovery enabled")
+            LogLine("[AppHistory/SRUM] dirty shutdown — retrying with recovery enabled")
             ReadSnapshotCore(dbPath, recovery:=True, res)
         End Try
-        L($"[AppHistory/SRUM] summary: rows={_scanStats.RowsTotal} skippedCols={_scanStats.SkippedCols.Count} partialTables=[{String.Join(",", _scanStats.TablePartial)}]")
+        LogLine($"[AppHistory/SRUM] summary: rows={_scanStats.RowsTotal} skippedCols={_scanStats.SkippedCols.Count} partialTables=[{String.Join(",", _scanStats.TablePartial)}]")
     End Sub
 
     Private Sub ReadSnapshotCore(dbPath As String, recovery As Boolean, res As AppHistoryResult)
@@ -396,7 +396,7 @@ Public Module AppHistoryScanner
             instance.Parameters.LogFileDirectory = IO.Path.GetDirectoryName(dbPath)
             instance.Parameters.SystemDirectory = IO.Path.GetDirectoryName(dbPath)
 
-            L($"[AppHistory/SRUM] ESENT init recovery={recovery} MaxTemporaryTables={SRUM_MAX_TEMP_TABLES} MaxCursors={SRUM_MAX_CURSORS} MaxOpenTables={SRUM_MAX_OPEN_TABLES}")
+            LogLine($"[AppHistory/SRUM] ESENT init recovery={recovery} MaxTemporaryTables={SRUM_MAX_TEMP_TABLES} MaxCursors={SRUM_MAX_CURSORS} MaxOpenTables={SRUM_MAX_OPEN_TABLES}")
             instance.Init()
             Using sess As New Session(instance)
                 Api.JetAttachDatabase(sess, dbPath, AttachDatabaseGrbit.ReadOnly)
@@ -407,7 +407,7 @@ Public Module AppHistoryScanner
                 Dim appMap As New Dictionary(Of Integer, String)
                 Dim userMap As New Dictionary(Of Integer, String)
                 BuildIdMap(sess, dbid, appMap, userMap)
-                L($"[AppHistory/SRUM] id-map: {appMap.Count} apps, {userMap.Count} users")
+                LogLine($"[AppHistory/SRUM] id-map: {appMap.Count} apps, {userMap.Count} users")
 
                 ' Entries are keyed by app name plus SID, compared case-insensitively, so the same
                 ' app under two users gives two entries.
@@ -441,7 +441,7 @@ Public Module AppHistoryScanner
             ' Without the id map, rows still aggregate, but under "<AppId n>" names and with no
             ' user.
             If typeC Is Nothing OrElse idxC Is Nothing OrElse blobC Is Nothing Then
-                L("[AppHistory/SRUM] IdMap missing required columns")
+                LogLine("[AppHistory/SRUM] IdMap missing required columns")
                 Return
             End If
             If Not Api.TryMoveFirst(sess, tbl) Then Return
@@ -518,11 +518,11 @@ Public Module AppHistoryScanner
                 Do
                     Try
                         _scanStats.RowsTotal += 1
-                        Dim appIdI = TryGetInt32(sess, tbl, appC, TBL_APP_RES)
-                        Dim userIdI = TryGetInt32(sess, tbl, userC, TBL_APP_RES)
+                        Dim appId = TryGetInt32(sess, tbl, appC, TBL_APP_RES)
+                        Dim userId = TryGetInt32(sess, tbl, userC, TBL_APP_RES)
                         ' A row is dropped only when AppId is unreadable. A missing UserId still
                         ' counts, under an empty SID.
-                        If appIdI Is Nothing Then Continue Do
+                        If appId Is Nothing Then Continue Do
                         Dim ts = TryGetDateTime(sess, tbl, tsC, TBL_APP_RES)
                         If ts IsNot Nothing Then
                             If oldest Is Nothing OrElse ts.Value < oldest.Value Then oldest = ts
@@ -532,7 +532,7 @@ Public Module AppHistoryScanner
                         Dim cycles As Long = 0
                         cycles += TryGetInt64(sess, tbl, fgC, TBL_APP_RES)
                         cycles += TryGetInt64(sess, tbl, bgC, TBL_APP_RES)
-                        Dim entry = GetOrCreate(agg, appMap, userMap, appIdI.Value, userIdI)
+                        Dim entry = GetOrCreate(agg, appMap, userMap, appId.Value, userId)
                         ' Each row is converted and rounded on its own, with CLng rounding half to
                         ' even. Example: 6,000,000,000 cycles at 3,000 MHz (3e9 Hz) adds 2 s, and
                         ' a row under half a second adds 0.
@@ -546,7 +546,7 @@ Public Module AppHistoryScanner
                 Loop While Api.TryMoveNext(sess, tbl)
             End Using
         Catch ex As Exception
-            L($"[AppHistory/SRUM] AppResourceUsage failed: {ex.Message}")
+            LogLine($"[AppHistory/SRUM] AppResourceUsage failed: {ex.Message}")
             _scanStats.TablePartial.Add(TBL_APP_RES)
         End Try
     End Sub
@@ -567,10 +567,10 @@ Public Module AppHistoryScanner
                 Do
                     Try
                         _scanStats.RowsTotal += 1
-                        Dim appIdI = TryGetInt32(sess, tbl, appC, TBL_NET_USAGE)
-                        Dim userIdI = TryGetInt32(sess, tbl, userC, TBL_NET_USAGE)
-                        If appIdI Is Nothing Then Continue Do
-                        Dim entry = GetOrCreate(agg, appMap, userMap, appIdI.Value, userIdI)
+                        Dim appId = TryGetInt32(sess, tbl, appC, TBL_NET_USAGE)
+                        Dim userId = TryGetInt32(sess, tbl, userC, TBL_NET_USAGE)
+                        If appId Is Nothing Then Continue Do
+                        Dim entry = GetOrCreate(agg, appMap, userMap, appId.Value, userId)
                         ' Sent and received go into one total. A missing column adds 0.
                         entry.NetworkBytes += TryGetInt64(sess, tbl, sentC, TBL_NET_USAGE)
                         entry.NetworkBytes += TryGetInt64(sess, tbl, recvC, TBL_NET_USAGE)
@@ -580,7 +580,7 @@ Public Module AppHistoryScanner
                 Loop While Api.TryMoveNext(sess, tbl)
             End Using
         Catch ex As Exception
-            L($"[AppHistory/SRUM] NetworkUsage failed: {ex.Message}")
+            LogLine($"[AppHistory/SRUM] NetworkUsage failed: {ex.Message}")
             _scanStats.TablePartial.Add(TBL_NET_USAGE)
         End Try
     End Sub
@@ -599,10 +599,10 @@ Public Module AppHistoryScanner
                 Do
                     Try
                         _scanStats.RowsTotal += 1
-                        Dim appIdI = TryGetInt32(sess, tbl, appC, TBL_NOTIF)
-                        Dim userIdI = TryGetInt32(sess, tbl, userC, TBL_NOTIF)
-                        If appIdI Is Nothing Then Continue Do
-                        Dim entry = GetOrCreate(agg, appMap, userMap, appIdI.Value, userIdI)
+                        Dim appId = TryGetInt32(sess, tbl, appC, TBL_NOTIF)
+                        Dim userId = TryGetInt32(sess, tbl, userC, TBL_NOTIF)
+                        If appId Is Nothing Then Continue Do
+                        Dim entry = GetOrCreate(agg, appMap, userMap, appId.Value, userId)
                         ' Each row counts as one notification, whatever its other columns hold.
                         entry.NotificationCount += 1
                     Catch ex As Exception
@@ -611,7 +611,7 @@ Public Module AppHistoryScanner
                 Loop While Api.TryMoveNext(sess, tbl)
             End Using
         Catch ex As Exception
-            L($"[AppHistory/SRUM] Notifications failed: {ex.Message}")
+            LogLine($"[AppHistory/SRUM] Notifications failed: {ex.Message}")
             _scanStats.TablePartial.Add(TBL_NOTIF)
         End Try
     End Sub
@@ -626,7 +626,7 @@ Public Module AppHistoryScanner
             ' wins.
             map(c.Name) = c
         Next
-        L($"[AppHistory/SRUM] {tableName} columns: {String.Join(", ", map.Values.Select(Function(c) c.Name & ":" & c.Coltyp.ToString()))}")
+        LogLine($"[AppHistory/SRUM] {tableName} columns: {String.Join(", ", map.Values.Select(Function(c) c.Name & ":" & c.Coltyp.ToString()))}")
         Return map
     End Function
 
@@ -671,7 +671,7 @@ Public Module AppHistoryScanner
                 ' CLng rounds half to even. A value outside the Long range throws, which is
                 ' recorded below and returns 0.
                 Case JET_coltyp.IEEEDouble : Dim v = Api.RetrieveColumnAsDouble(sess, tbl, ci.Columnid) : Return If(v.HasValue, CLng(v.Value), 0L)
-                Case JET_coltyp.IEEESingle : Dim v = Api.RetrieveColumnAsFloat(sess, tbl, ci.Columnid) : Return If(v.HasValue, CLng(CDbl(v.Value)), 0L)
+                Case JET_coltyp.IEEESingle : Dim v = Api.RetrieveColumnAsFloat(sess, tbl, ci.Columnid) : Return If(v.HasValue, CLng(v.Value), 0L)
                 Case Else
                     ' Fall back to raw blob decode before giving up.
                     Dim raw = ReadRawInt64(sess, tbl, ci)
@@ -807,7 +807,7 @@ Public Module AppHistoryScanner
         Try
             ' Translate runs once per new entry. A SID that cannot be mapped to an account, for
             ' example a deleted user, falls back to the SID string.
-            Return CType(New Security.Principal.SecurityIdentifier(sid).Translate(GetType(Security.Principal.NTAccount)), Security.Principal.NTAccount).Value
+            Return New Security.Principal.SecurityIdentifier(sid).Translate(GetType(Security.Principal.NTAccount)).Value
         Catch
             Return sid
         End Try

@@ -35,8 +35,8 @@ Public Module DiskAnalyzer
     End Sub
 
     ' === Tunables =====================================================
-    Private Const MaxTopFiles As Integer = 1000
-    Private Const MaxTopFolders As Integer = 500
+    Friend Const MaxTopFiles As Integer = 1000
+    Friend Const MaxTopFolders As Integer = 500
     Private Const CacheTtlMinutes As Integer = 30
     Private Const ProgressEvery As Integer = 5000
 
@@ -509,12 +509,12 @@ Public Module DiskAnalyzer
                 $"(Δ size = {deltaSize:N0}, Δ files = {deltaFiles:N0})")
 
             ' Build the FolderDetailDto OUTSIDE the lock.
-            For Each [sub] In oldNode.Children.
+            For Each subFolder In oldNode.Children.
                         Where(Function(c) c.IsFolder).
                         OrderByDescending(Function(c) c.Size).ToList()
                 ' Subfolders are expanded one level and ordered largest first; files below are
                 ' ordered the same way.
-                detail.Subfolders.Add(SerializeTree([sub], 1))
+                detail.Subfolders.Add(SerializeTree(subFolder, 1))
             Next
             For Each f In oldNode.Children.
                         Where(Function(c) Not c.IsFolder).
@@ -785,8 +785,8 @@ Public Module DiskAnalyzer
         ' Callers must hold _cacheLock. A scan expires once it has been idle for more than
         ' CacheTtlMinutes since LastAccessed. Every read resets LastAccessed, so the window
         ' slides.
-        Dim cutoff = DateTime.UtcNow
-        Dim stale = _cache.Where(Function(kv) (cutoff - kv.Value.LastAccessed).TotalMinutes > CacheTtlMinutes).
+        Dim now = DateTime.UtcNow
+        Dim stale = _cache.Where(Function(kv) (now - kv.Value.LastAccessed).TotalMinutes > CacheTtlMinutes).
                            Select(Function(kv) kv.Key).
                            ToList()
         For Each k In stale

@@ -140,18 +140,18 @@ Public Module NtfsMftReader
                 If dataRuns Is Nothing OrElse dataRuns.Count = 0 Then Return Nothing
 
                 ' --- Count total MFT entries ---
-                Dim totalClusters As Long = 0
+                Dim totalRecords As Long = 0
                 For Each run As DataRun In dataRuns
-                    ' This counts MFT records, not clusters. For example 100 clusters of 4096
-                    ' bytes with 1024-byte records gives 409600 \ 1024 = 400 records.
-                    totalClusters += run.Clusters * bytesPerCluster \ recSize
+                    ' For example 100 clusters of 4096 bytes with 1024-byte records gives
+                    ' 409600 \ 1024 = 400 records.
+                    totalRecords += run.Clusters * bytesPerCluster \ recSize
                 Next
 
                 ' The array is indexed by Integer, so the record count must fit.
-                If totalClusters <= 0 OrElse totalClusters > Integer.MaxValue Then Return Nothing
+                If totalRecords <= 0 OrElse totalRecords > Integer.MaxValue Then Return Nothing
 
                 ' --- Allocate entry array ---
-                Dim entries(CInt(totalClusters) - 1) As MftEntry
+                Dim entries(CInt(totalRecords) - 1) As MftEntry
                 Dim validCount As Integer = 0
 
                 ' --- Read and parse MFT in chunks ---
@@ -166,11 +166,11 @@ Public Module NtfsMftReader
                     ct.ThrowIfCancellationRequested()
                     Dim physByteOffset = run.Lcn * bytesPerCluster
                     Dim totalBytes = run.Clusters * bytesPerCluster
-                    Dim runClusterCount = run.Clusters * bytesPerCluster \ recSize
+                    Dim runRecordCount = run.Clusters * bytesPerCluster \ recSize
 
                     If run.Lcn < 0 Then
                         ' Sparse run: skip
-                        globalRecordIndex += runClusterCount
+                        globalRecordIndex += runRecordCount
                         Continue For
                     End If
 
@@ -256,8 +256,8 @@ Public Module NtfsMftReader
         Dim bestParent As Long = -1
         Dim dataSize As Long = 0
         Dim hasData As Boolean = False
-        Dim hasNonResidentData As Boolean = False
-        Dim creationTime As Long = 0
+        Dim hasAttributeList As Boolean = False
+        Dim modifiedTime As Long = 0
 
         ' This leaves room to read the 4-byte type and the 4-byte length of the next attribute.
         While attrOffset < recSize - 8
@@ -275,7 +275,7 @@ Public Module NtfsMftReader
             Select Case attrType
                 Case ATTR_ATTRIBUTE_LIST
                     ' Mark records whose attributes span extension records.
-                    hasNonResidentData = True
+                    hasAttributeList = True
 
                 Case ATTR_FILE_NAME
                     If Not nonResidentFlag Then
@@ -315,7 +315,7 @@ Public Module NtfsMftReader
                         Dim contentStart As Integer = attrOffset + contentOffset
                         ' This is the 8-byte FILETIME at content offset 8 of the attribute (0 is
                         ' creation, 16 the record change, 24 last access); it becomes Modified.
-                        creationTime = BitConverter.ToInt64(rec, contentStart + 8)
+                        modifiedTime = BitConverter.ToInt64(rec, contentStart + 8)
                     End If
 
                 Case ATTR_DATA
@@ -341,17 +341,17 @@ Public Module NtfsMftReader
 
         ' Skip records that have an ATTR_LIST (extension records)
         ' We can't accurately resolve their full path/size in a single-pass MFT scan.
-        If hasNonResidentData AndAlso Not isDirectory AndAlso Not hasData Then
+        If hasAttributeList AndAlso Not isDirectory AndAlso Not hasData Then
             ' Has attribute list but no DATA attribute found -> multi-extent or ADS
             Return Nothing
         End If
 
-        Dim creationDt As DateTime = DateTime.MinValue
+        Dim modifiedDt As DateTime = DateTime.MinValue
         ' Zero or negative times stay DateTime.MinValue, and values FromFileTimeUtc rejects are
         ' swallowed the same way.
-        If creationTime > 0 Then
+        If modifiedTime > 0 Then
             Try
-                creationDt = DateTime.FromFileTimeUtc(creationTime).ToLocalTime()
+                modifiedDt = DateTime.FromFileTimeUtc(modifiedTime).ToLocalTime()
             Catch
             End Try
         End If
@@ -362,7 +362,7 @@ Public Module NtfsMftReader
             .Name = bestName,
             .Size = If(isDirectory, 0, dataSize),
             .IsDir = isDirectory,
-            .Modified = creationDt
+            .Modified = modifiedDt
         }
     End Function
 
@@ -586,8 +586,8 @@ Public Module NtfsMftReader
         Rollup(rootEntry.Node, stats)
 
         ' Collect top files and folders
-        Dim topFiles = New TopFilesHeap(1000)
-        Dim topFolders = New TopFilesHeap(500)
+        Dim topFiles = New TopFilesHeap(DiskAnalyzer.MaxTopFiles)
+        Dim topFolders = New TopFilesHeap(DiskAnalyzer.MaxTopFolders)
         CollectTop(rootEntry.Node, topFiles, topFolders)
 
         sw.Stop()
