@@ -174,7 +174,7 @@ Public Module DefenderManager
         ' pair each start with its matching complete. Defender's event log
         ' doesn't carry the scan ID directly. We use chronological
         ' pairing.
-        Dim startEventsByTimestamp As New List(Of Tuple(Of DateTime, Integer, String))()
+        Dim scanEvents As New List(Of Tuple(Of DateTime, Integer, String))()
         Try
             ' The lookback constant is a Long because 90 days in milliseconds is 7,776,000,000,
             ' which is past the Integer range. timediff compares against milliseconds, so only
@@ -192,8 +192,8 @@ Public Module DefenderManager
                         If evt.TimeCreated.HasValue Then
                             ' Times are converted to UTC so that the sort and the running-scan
                             ' duration, which subtracts from DateTime.UtcNow, compare like with
-                            ' like. The list holds every event kind, not only starts.
-                            startEventsByTimestamp.Add(Tuple.Create(
+                            ' like.
+                            scanEvents.Add(Tuple.Create(
                                 evt.TimeCreated.Value.ToUniversalTime(),
                                 evt.Id,
                                 ScanTypeFromEvent(evt)
@@ -213,10 +213,10 @@ Public Module DefenderManager
         ' Pair start (1000) with the next complete (1001/1002/1005).
         ' A start followed by another start is rendered as an
         ' "Incomplete" row with no end time.
-        startEventsByTimestamp.Sort(Function(a, b) a.Item1.CompareTo(b.Item1))
+        scanEvents.Sort(Function(a, b) a.Item1.CompareTo(b.Item1))
         Dim pendingStart As DateTime? = Nothing
         Dim pendingType As String = ""
-        For Each t In startEventsByTimestamp
+        For Each t In scanEvents
             If t.Item2 = 1000 Then
                 If pendingStart.HasValue Then
                     ' Two starts in a row → previous one was incomplete.
@@ -418,13 +418,13 @@ Public Module DefenderManager
         ' surfaces the right product name when Defender is disabled and a
         ' third-party AV is the active solution. Non-fatal: we fall back
         ' to "Windows Defender" name when missing.
-        Dim sc2Query As SecurityProductInfo = TryQuerySecurityCenter2()
-        If sc2Query IsNot Nothing Then
-            result.AntivirusProductName = sc2Query.DisplayName
-            result.RealTimeProtectionEnabled = sc2Query.RealTimeEnabled
+        Dim securityCenterProduct As SecurityProductInfo = TryQuerySecurityCenter2()
+        If securityCenterProduct IsNot Nothing Then
+            result.AntivirusProductName = securityCenterProduct.DisplayName
+            result.RealTimeProtectionEnabled = securityCenterProduct.RealTimeEnabled
             ' 999 is the signature-age sentinel that DefenderStatus documents. SecurityCenter2
             ' only says up to date or not, so the age here is 0 or 999, never a real day count.
-            result.AntivirusSignatureAge = If(sc2Query.SignatureUpToDate, 0, 999)
+            result.AntivirusSignatureAge = If(securityCenterProduct.SignatureUpToDate, 0, 999)
         End If
 
         ' Only attempt the Defender WMI provider when either (a) AV name is
@@ -432,12 +432,12 @@ Public Module DefenderManager
         ' (we need its fields too). Skips the WMI cost when a third-party
         ' AV is the active solution — we'd otherwise fail with "access
         ' denied" on machines where the Defender provider isn't installed.
-        Dim isDefenderAV As Boolean = (sc2Query IsNot Nothing) _
-                AndAlso (sc2Query.DisplayName.IndexOf("Defender", StringComparison.OrdinalIgnoreCase) >= 0)
+        Dim isDefenderAV As Boolean = (securityCenterProduct IsNot Nothing) _
+                AndAlso (securityCenterProduct.DisplayName.IndexOf("Defender", StringComparison.OrdinalIgnoreCase) >= 0)
         ' DisplayName comes from ReadString and is never Nothing, so IndexOf is safe here. The
         ' Defender provider is queried when SecurityCenter2 gave nothing or named a Defender
         ' product; a third-party name skips it.
-        If sc2Query Is Nothing OrElse isDefenderAV Then
+        If securityCenterProduct Is Nothing OrElse isDefenderAV Then
             Try
                 EnrichWithDefenderWmi(result)
                 ' The default name is applied only after the provider read succeeded. A failed
@@ -448,19 +448,19 @@ Public Module DefenderManager
             Catch ex As System.Management.ManagementException
                 ' Provider errors are surfaced only when SecurityCenter2 also gave nothing.
                 ' Otherwise its name and flags stand as the report.
-                If sc2Query Is Nothing Then
+                If securityCenterProduct Is Nothing Then
                     result.ErrorMessage = $"WMI: {ex.Message}"
                 End If
             Catch ex As Runtime.InteropServices.COMException
-                If sc2Query Is Nothing Then
+                If securityCenterProduct Is Nothing Then
                     result.ErrorMessage = $"WMI COM error 0x{ex.HResult:X8}: {ex.Message}"
                 End If
             Catch ex As UnauthorizedAccessException
-                If sc2Query Is Nothing Then
+                If securityCenterProduct Is Nothing Then
                     result.ErrorMessage = $"WMI access denied: {ex.Message}"
                 End If
             Catch ex As Exception
-                If sc2Query Is Nothing Then
+                If securityCenterProduct Is Nothing Then
                     result.ErrorMessage = ex.Message
                 End If
             End Try
@@ -481,7 +481,7 @@ Public Module DefenderManager
         ' Final safety net — if everything above failed to populate the
         ' core fields, surface a clear error so the panel doesn't render
         ' an empty modal with no explanation.
-        If sc2Query Is Nothing AndAlso String.IsNullOrEmpty(result.ErrorMessage) AndAlso
+        If securityCenterProduct Is Nothing AndAlso String.IsNullOrEmpty(result.ErrorMessage) AndAlso
            String.IsNullOrEmpty(result.AntivirusProductName) Then
             ' Reached only when SecurityCenter2 gave nothing, no step recorded an error, and no
             ' name was set. This way the panel always has either a name or an error text.
@@ -891,8 +891,7 @@ Public Module DefenderManager
             ' On timeout the worker is not cancelled. It keeps running on the thread pool, and its
             ' eventual result or exception is discarded.
             Dim workerTask = Task.Run(work)
-            Dim raceTask = Task.WhenAny(workerTask, Task.Delay(timeout))
-            Dim winner = Await raceTask
+            Dim winner = Await Task.WhenAny(workerTask, Task.Delay(timeout))
             ' Awaiting the finished worker rethrows any exception it raised, and the catch below
             ' turns that into the fallback.
             If winner Is workerTask Then

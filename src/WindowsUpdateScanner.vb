@@ -193,10 +193,10 @@ Public Module WindowsUpdateScanner
 
             ' 3. Per-user WindowsApps folders
             Try
-                Dim sysAppx = IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.System), "..", "..", "Users")
-                sysAppx = IO.Path.GetFullPath(sysAppx)
-                If IO.Directory.Exists(sysAppx) Then
-                    For Each userDir In IO.Directory.GetDirectories(sysAppx)
+                Dim usersRoot = IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.System), "..", "..", "Users")
+                usersRoot = IO.Path.GetFullPath(usersRoot)
+                If IO.Directory.Exists(usersRoot) Then
+                    For Each userDir In IO.Directory.GetDirectories(usersRoot)
                         Dim candidate = IO.Path.Combine(userDir, "AppData", "Local", "Microsoft", "WindowsApps", "winget.exe")
                         If IO.File.Exists(candidate) Then
                             AgentLog($"WindowsUpdateScanner: winget found in user profile at {candidate}")
@@ -305,8 +305,8 @@ Public Module WindowsUpdateScanner
                 AgentLog("WindowsUpdateScanner: winget scan timed out after 60s, killed")
                 Return New List(Of MissingUpdate)()
             End If
-            output = Await_ReadToEnd(outTask)
-            Dim errText As String = Await_ReadToEnd(errTask)
+            output = WaitForText(outTask)
+            Dim errText As String = WaitForText(errTask)
             If Not String.IsNullOrEmpty(errText) AndAlso errText.Trim().Length > 0 Then
                 AgentLog($"WindowsUpdateScanner: winget scan stderr: {Truncate(errText.Trim(), 240)}")
             End If
@@ -381,8 +381,7 @@ Public Module WindowsUpdateScanner
             colLabels.Add(headerLine.Substring(startIdx, toIdx - startIdx).Trim())
         Next
 
-        ' Find the Id column by its header label (case-insensitive); the
-        ' column positions come from the separator, not from label text.
+        ' Find the Id column by its header label (case-insensitive).
         Dim idIdx As Integer = -1
         For col As Integer = 0 To colLabels.Count - 1
             If String.Equals(colLabels(col), "Id", StringComparison.OrdinalIgnoreCase) Then
@@ -650,13 +649,13 @@ Public Module WindowsUpdateScanner
         Try
             Dim uri As New Uri(serverUrl)
             Dim baseUrl As String = $"{uri.Scheme}://{uri.Authority}"
-            Dim pending As String = $"{baseUrl}/api/upload-inventory/{agentGuid}"
+            Dim uploadUrl As String = $"{baseUrl}/api/upload-inventory/{agentGuid}"
             Dim content As New StringContent(json, System.Text.Encoding.UTF8, "application/json")
-            Dim resp = Await _http.PostAsync(pending, content)
+            Dim resp = Await _http.PostAsync(uploadUrl, content)
             If resp.IsSuccessStatusCode Then
-                AgentLog($"WindowsUpdateScanner: inventory uploaded to {pending}")
+                AgentLog($"WindowsUpdateScanner: inventory uploaded to {uploadUrl}")
             Else
-                AgentLog($"WindowsUpdateScanner: server returned {CInt(resp.StatusCode)} for {pending}")
+                AgentLog($"WindowsUpdateScanner: server returned {CInt(resp.StatusCode)} for {uploadUrl}")
             End If
         Catch ex As Exception
             AgentLog($"WindowsUpdateScanner: POST failed — {ex.Message}")
@@ -696,7 +695,7 @@ Public Module WindowsUpdateScanner
     End Function
 
     ' Coerces the awaited Task(Of String) result to a safe value.
-    Private Function Await_ReadToEnd(t As Task(Of String)) As String
+    Private Function WaitForText(t As Task(Of String)) As String
         Try
             If t Is Nothing Then Return ""
             t.Wait(10000) ' bounded wait
@@ -752,67 +751,67 @@ Public Module WindowsUpdateScanner
             Try
                 AgentLog($"WindowsUpdateScanner: winget upgrading {directPackageId}")
                 ' Arguments are passed one by one, so a package ID can't add options of its own.
-                Dim firstPsi = New ProcessStartInfo(wingetPath)
+                Dim psi = New ProcessStartInfo(wingetPath)
                 For Each arg As String In New String() {"upgrade", "--id", directPackageId, "--exact", "--source", "winget", "--silent", "--disable-interactivity",
                                                         "--accept-package-agreements", "--accept-source-agreements"}
-                    firstPsi.ArgumentList.Add(arg)
+                    psi.ArgumentList.Add(arg)
                 Next
-                firstPsi.CreateNoWindow = True
-                firstPsi.UseShellExecute = False
-                firstPsi.RedirectStandardOutput = True
-                firstPsi.RedirectStandardError = True
+                psi.CreateNoWindow = True
+                psi.UseShellExecute = False
+                psi.RedirectStandardOutput = True
+                psi.RedirectStandardError = True
                 ' Read winget's output as UTF-8.
-                firstPsi.StandardOutputEncoding = System.Text.Encoding.UTF8
-                firstPsi.StandardErrorEncoding = System.Text.Encoding.UTF8
+                psi.StandardOutputEncoding = System.Text.Encoding.UTF8
+                psi.StandardErrorEncoding = System.Text.Encoding.UTF8
                 ' Stay out of C:\WINDOWS\system32 — winget should never need to find tools there.
-                firstPsi.WorkingDirectory = System.IO.Path.GetTempPath()
+                psi.WorkingDirectory = System.IO.Path.GetTempPath()
 
-                Dim finalExitCode As Integer
-                Dim finalStdOutText As String
-                Dim finalStdErrText As String
-                Using firstProc = Diagnostics.Process.Start(firstPsi)
-                    If firstProc Is Nothing Then
+                Dim exitCode As Integer
+                Dim stdoutText As String
+                Dim stderrText As String
+                Using proc = Diagnostics.Process.Start(psi)
+                    If proc Is Nothing Then
                         failCount += 1
                         Continue For
                     End If
                     ' Bounded wait so a hung winget can't block the install pass.
-                    Dim firstOutputTask = firstProc.StandardOutput.ReadToEndAsync()
-                    Dim firstErrorTask = firstProc.StandardError.ReadToEndAsync()
-                    If Not firstProc.WaitForExit(300000) Then ' 5 minutes
-                        Try : firstProc.Kill(True) : Catch : End Try
+                    Dim outTask = proc.StandardOutput.ReadToEndAsync()
+                    Dim errTask = proc.StandardError.ReadToEndAsync()
+                    If Not proc.WaitForExit(300000) Then ' 5 minutes
+                        Try : proc.Kill(True) : Catch : End Try
                         AgentLog($"WindowsUpdateScanner: winget timed out after 5 minutes for {directPackageId} — killed")
                         failCount += 1
                         If firstError Is Nothing Then firstError = $"{directPackageId}: timed out after 5 minutes"
                         Continue For
                     End If
-                    finalStdOutText = Await_ReadToEnd(firstOutputTask)
-                    finalStdErrText = Await_ReadToEnd(firstErrorTask)
+                    stdoutText = WaitForText(outTask)
+                    stderrText = WaitForText(errTask)
                     ' Give the process a moment to finish exiting if it hasn't yet.
-                    If Not firstProc.HasExited Then
-                        firstProc.WaitForExit(5000)
+                    If Not proc.HasExited Then
+                        proc.WaitForExit(5000)
                     End If
-                    finalExitCode = -1
+                    exitCode = -1
                     Try
-                        finalExitCode = firstProc.ExitCode
+                        exitCode = proc.ExitCode
                     Catch
                     End Try
                 End Using
 
-                Dim outputTrim As String = (If(finalStdOutText, "")).Trim()
-                Dim errTrim As String = (If(finalStdErrText, "")).Trim()
-                AgentLog($"WindowsUpdateScanner: winget exit 0x{finalExitCode:X8} for {directPackageId}; " &
+                Dim outputTrim As String = (If(stdoutText, "")).Trim()
+                Dim errTrim As String = (If(stderrText, "")).Trim()
+                AgentLog($"WindowsUpdateScanner: winget exit 0x{exitCode:X8} for {directPackageId}; " &
                          $"stdout={Truncate(outputTrim, 240)} stderr={Truncate(errTrim, 240)}")
-                If finalExitCode = 0 Then
+                If exitCode = 0 Then
                     result.Matched += 1
-                ElseIf IsWingetSuccessNoOp(finalExitCode) Then
+                ElseIf IsWingetSuccessNoOp(exitCode) Then
                     ' Nothing to do for this package — terminal state, not a failure.
-                    AgentLog($"WindowsUpdateScanner: winget no-op for {directPackageId} (exit 0x{finalExitCode:X8}) — counting as success")
+                    AgentLog($"WindowsUpdateScanner: winget no-op for {directPackageId} (exit 0x{exitCode:X8}) — counting as success")
                     result.Matched += 1
                 Else
                     failCount += 1
                     If firstError Is Nothing Then
                         ' Prefer stderr, fall back to stdout summary.
-                        Dim errDetail As String = If(errTrim.Length > 0, errTrim, If(outputTrim.Length > 0, outputTrim, $"exit code 0x{finalExitCode:X8}"))
+                        Dim errDetail As String = If(errTrim.Length > 0, errTrim, If(outputTrim.Length > 0, outputTrim, $"exit code 0x{exitCode:X8}"))
                         firstError = $"{directPackageId}: {Truncate(errDetail.Split(New Char() {ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault(), 200)}"
                     End If
                 End If
@@ -869,8 +868,8 @@ Public Module WindowsUpdateScanner
                             If Not upd.EulaAccepted Then
                                 Try
                                     upd.AcceptEula()
-                                Catch accept As Exception
-                                    AgentLog($"WindowsUpdateScanner: AcceptEula failed for {upd.Identity.UpdateID} — {accept.Message}")
+                                Catch ex As Exception
+                                    AgentLog($"WindowsUpdateScanner: AcceptEula failed for {upd.Identity.UpdateID} — {ex.Message}")
                                 End Try
                             End If
                             updatesToInstall.Add(upd)
