@@ -3,15 +3,15 @@ Imports System.Drawing.Imaging
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' Desktop Duplication of output number `output` (0-based) of adapter number `adapter`, one
+''' Desktop Duplication of output number `outputIndex` (0-based) of adapter number `adapterIndex`, one
 ''' Bitmap per new frame, for ScreenCaptureD3D11. The D3D11 work is DxgiCapture's.
 ''' </summary>
 Public Class DesktopDuplicator
     Private ReadOnly _capture As DxgiCapture
     Private _bgra As Byte()
 
-    Public Sub New(adapter As Integer, output As Integer)
-        _capture = New DxgiCapture(adapter, output)
+    Public Sub New(adapterIndex As Integer, outputIndex As Integer)
+        _capture = New DxgiCapture(adapterIndex, outputIndex)
     End Sub
 
     Public ReadOnly Property ScreenWidth As Integer

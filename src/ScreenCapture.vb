@@ -38,12 +38,12 @@ Public Class ScreenCaptureD3D11
         Program.InternalLog("[Capture] D3D11 DesktopDuplicator: Attempting to create Direct3D 11 capture object for monitor " & targetDisplay & ".")
 
         Try
-            Dim device As New DesktopDuplicator(0, targetDisplay)
+            Dim duplicator As New DesktopDuplicator(0, targetDisplay)
 			Program.InternalLog("New desktop duplicator created with device " & Program.GetDeviceName(targetDisplay))
-	        width = device.ScreenWidth
-	        height = device.ScreenHeight
+	        width = duplicator.ScreenWidth
+	        height = duplicator.ScreenHeight
             Program.InternalLog("[Capture] D3D11 DesktopDuplicator: Successfully created capture object.")
-	        _cap = device
+	        _cap = duplicator
 	    Catch ex As Exception
             Program.InternalLog("[Capture] D3D11 DesktopDuplicator: Failed to create Desktop Duplicator object: " & ex.Message)
 		_cap = Nothing

@@ -97,7 +97,7 @@ Friend Class ScreenStreamer
         Try
             Using view = ipc.Mmf.CreateViewAccessor()
                 While Not token.IsCancellationRequested
-                    If Not ipc.WaitHandle.WaitOne(500) Then
+                    If Not ipc.DataReadyHandle.WaitOne(500) Then
                         If helper.HasExited Then
                             Dim message = $"video engine exited with code {helper.ExitCode}"
                             Program.InternalLog($"[Stream] {message}")

@@ -75,7 +75,7 @@ Module VideoEngineHost
     Private Function ProcessIdToSessionId(processId As UInteger, ByRef sessionId As UInteger) As Integer
     End Function
     <System.Runtime.InteropServices.DllImport("kernel32.dll", EntryPoint:="WTSGetActiveConsoleSessionId")>
-    Private Function WTSGetActiveConsoleSessionIdLocal() As UInteger
+    Private Function WTSGetActiveConsoleSessionId() As UInteger
     End Function
     Private Const WTS_INFO_USERNAME As Integer = 5 ' WTS_INFO_CLASS value
 
@@ -200,7 +200,7 @@ Module VideoEngineHost
         _desktopMgr.Initialise()
 
         Dim mmf           As MemoryMappedFile         = Nothing
-        Dim viewStream    As MemoryMappedViewAccessor = Nothing
+        Dim viewAccessor    As MemoryMappedViewAccessor = Nothing
         Dim dataReadyEvt  As EventWaitHandle          = Nothing   ' Signal to the Agent
         Dim consumedEvt   As EventWaitHandle          = Nothing   ' Reader-ready gate
         Dim forceIDREvt   As EventWaitHandle          = Nothing   ' Request-IDR signal
@@ -208,19 +208,18 @@ Module VideoEngineHost
         ' On Win11 24H2+ with a logged-in user, skip the DXGI bootstrap and
         ' start with WGC directly (known MPO regression).  At the login screen
         ' (no user session) DXGI is used, since WGC needs a user session.
-        Dim currentBuild As Integer = Environment.OSVersion.Version.Build
         ' This must run after LogWtsSessionState, which is what sets _hasActiveUserSession. Before
         ' that call the flag is still False and DXGI would always be chosen.
-        Dim useWgcFallback    As Boolean = (currentBuild >= 26100) AndAlso _hasActiveUserSession
+        Dim useWgcFallback    As Boolean = (osBuild >= 26100) AndAlso _hasActiveUserSession
         If useWgcFallback Then
             Program.InternalLog(
-                $"[VideoEngine] OS build {currentBuild} ≥ 26100 (Win11 24H2+) AND active " &
+                $"[VideoEngine] OS build {osBuild} ≥ 26100 (Win11 24H2+) AND active " &
                 "user logged in — defaulting to WGC backend from start (skipping " &
                 "doomed DXGI bootstrap due to known MPO regression).")
-        ElseIf currentBuild >= 26100 AndAlso Not _hasActiveUserSession Then
+        ElseIf osBuild >= 26100 AndAlso Not _hasActiveUserSession Then
             ' Win11 24H2+ in Winlogon/login-screen state: use DXGI (not WGC).
             Program.InternalLog(
-                $"[VideoEngine] OS build {currentBuild} ≥ 26100 (Win11 24H2+) but no user " &
+                $"[VideoEngine] OS build {osBuild} ≥ 26100 (Win11 24H2+) but no user " &
                 "logged in — using DXGI (Winlogon desktop, MPO doesn't apply here; " &
                 "WGC would fail with 0x80070424 without user session context).")
         End If
@@ -293,8 +292,8 @@ Module VideoEngineHost
                 End Try
             End If
 
-            viewStream = mmf.CreateViewAccessor(0, 0, MemoryMappedFileAccess.ReadWrite)
-            Dim mmfCapacity As Long = viewStream.Capacity
+            viewAccessor = mmf.CreateViewAccessor(0, 0, MemoryMappedFileAccess.ReadWrite)
+            Dim mmfCapacity As Long = viewAccessor.Capacity
             ' Integer division truncates, so a view under 1 MB logs as 0 MB.
             Program.InternalLog($"[VideoEngine] MMF accessor ready — {mmfCapacity:N0} bytes ({mmfCapacity \ 1024 \ 1024} MB)")
 
@@ -478,10 +477,10 @@ Module VideoEngineHost
                     HardResetCapture(capture, encoder, dxgiOutputIndex, fps, bitrateKbps, preferHardware, missedFrames, frameCount,
                                      useWgcFallback)
                     Continue While
-                Catch ex2 As Exception
+                Catch ex As Exception
                     ' Transient failure: re-check the desktop and try again shortly.
                     Program.InternalLog($"[VideoEngine] GetNextFrame EXCEPTION: " &
-                                        $"{ex2.GetType().Name} 0x{ex2.HResult:X8}: {ex2.Message}")
+                                        $"{ex.GetType().Name} 0x{ex.HResult:X8}: {ex.Message}")
                     _desktopMgr.SwitchToCurrentDesktop()
                     ' The 33 ms pause, about one frame at 30 fps, keeps a repeating failure from
                     ' spinning the CPU.
@@ -581,14 +580,13 @@ Module VideoEngineHost
                                 "timeout to force initial frame on static desktop")
                         ElseIf frameCount = 0 AndAlso missedFrames Mod 10 = 0 Then
                             ' Still waiting for the first frame: log the context every 10 polls.
-                            Dim hostBuild As Integer = Environment.OSVersion.Version.Build
                             Dim hint As String
                             If Not _hasActiveUserSession Then
                                 hint = " *** No user logged in — capturing the Winlogon screen.  DXGI waits for any visible change (clock tick, operator typing username, etc.).  This may take up to a minute on a fully idle login screen. If frames never arrive: fall back to Standard Mode (JPEG/GDI) which uses BitBlt and captures static screens immediately. ***"
-                            ElseIf hostBuild >= 26100 Then
-                                hint = " *** Win11 24H2+ (build " & hostBuild & ") with logged-in user — MPO regression is most-likely cause ***"
+                            ElseIf osBuild >= 26100 Then
+                                hint = " *** Win11 24H2+ (build " & osBuild & ") with logged-in user — MPO regression is most-likely cause ***"
                             Else
-                                hint = " (osBuild=" & hostBuild & ")"
+                                hint = " (osBuild=" & osBuild & ")"
                             End If
                             Program.InternalLog("[VideoEngine] Still no first frame after " &
                                                 $"{missedFrames} polls " &
@@ -729,10 +727,10 @@ Module VideoEngineHost
                     End If
 
                     ' Write new frame length field.
-                    viewStream.Write(0, nalData.Length)
+                    viewAccessor.Write(0, nalData.Length)
 
                     ' Write H.264 NAL data offset 4.
-                    viewStream.WriteArray(4, nalData, 0, nalData.Length)
+                    viewAccessor.WriteArray(4, nalData, 0, nalData.Length)
 
                     ' Signal the Agent.
                     dataReadyEvt.Set()
@@ -776,7 +774,7 @@ Module VideoEngineHost
             Catch ex As Exception
                 Program.InternalLog($"[VideoEngine] capture dispose error: {ex.Message}")
             End Try
-            Try : viewStream?.Dispose()          : Catch : End Try
+            Try : viewAccessor?.Dispose()          : Catch : End Try
             Try : mmf?.Dispose()                 : Catch : End Try
             Try : dataReadyEvt?.Dispose()        : Catch : End Try
             Try : consumedEvt?.Dispose()         : Catch : End Try
@@ -931,30 +929,30 @@ Module VideoEngineHost
         ' Zero or negative indices are clamped to 1, so they resolve like the primary (first) GDI
         ' monitor.
         Dim gdiMonitorNum As Integer = Math.Max(1, gdiMonitorIndex)  ' 1-based GDI → ordinal
-        Dim mon           As List(Of ScreenCapture.MonitorInfo) = Nothing
+        Dim monitors           As List(Of ScreenCapture.MonitorInfo) = Nothing
         Try
-            mon = ScreenCapture.GetMonitors()
+            monitors = ScreenCapture.GetMonitors()
         Catch ex As Exception
             Program.InternalLog($"[MonitorMap] FATAL — ScreenCapture.GetMonitors() threw: {ex.GetType().Name}: {ex.Message}")
             Dim safeFallback As Integer = Math.Max(0, gdiMonitorNum - 1)
             Program.InternalLog($"[MonitorMap] *** ARITHMETIC FALLBACK *** GDI {gdiMonitorNum} → DXGI {safeFallback} (monitor enumeration failed)")
             Return safeFallback
         End Try
-        If mon Is Nothing OrElse mon.Count = 0 Then
+        If monitors Is Nothing OrElse monitors.Count = 0 Then
             Dim safeFallback As Integer = Math.Max(0, gdiMonitorNum - 1)
             Program.InternalLog($"[MonitorMap] *** ARITHMETIC FALLBACK *** GDI {gdiMonitorNum} → DXGI {safeFallback} (GetMonitors returned empty list)")
             Return safeFallback
         End If
 
         ' Log full GDI monitor list so we know exactly what GDI sees.
-        Program.InternalLog($"[MonitorMap] GDI monitor list ({mon.Count} entries):")
-        For Each em As ScreenCapture.MonitorInfo In mon
-            Program.InternalLog($"[MonitorMap]   GDI[{em.Index}] device='{em.DeviceName}' bounds=({em.X},{em.Y}) {em.Width}×{em.Height}" &
-                                $"{If(em.IsPrimary, " [primary]", "")}")
+        Program.InternalLog($"[MonitorMap] GDI monitor list ({monitors.Count} entries):")
+        For Each monitor As ScreenCapture.MonitorInfo In monitors
+            Program.InternalLog($"[MonitorMap]   GDI[{monitor.Index}] device='{monitor.DeviceName}' bounds=({monitor.X},{monitor.Y}) {monitor.Width}×{monitor.Height}" &
+                                $"{If(monitor.IsPrimary, " [primary]", "")}")
         Next
 
         ' This matches MonitorInfo.Index against the 1-based number, not the list position.
-        Dim gdiMon As ScreenCapture.MonitorInfo = mon.FirstOrDefault(Function(m) m.Index = gdiMonitorNum)
+        Dim gdiMon As ScreenCapture.MonitorInfo = monitors.FirstOrDefault(Function(m) m.Index = gdiMonitorNum)
         If gdiMon Is Nothing OrElse String.IsNullOrEmpty(gdiMon.DeviceName) Then
             Dim safeFallback As Integer = Math.Max(0, gdiMonitorNum - 1)
             Program.InternalLog($"[MonitorMap] *** ARITHMETIC FALLBACK *** GDI {gdiMonitorNum} → DXGI {safeFallback} (GDI index not found in monitor list)")
@@ -978,7 +976,7 @@ Module VideoEngineHost
                         Dim outputIdx As UInteger = 0UI
                         While True
                             Dim output As IDXGIOutput = Nothing
-                            If DirectCast(adapter, IDXGIAdapter).EnumOutputs(outputIdx, output).Failure Then Exit While
+                            If adapter.EnumOutputs(outputIdx, output).Failure Then Exit While
                             Try
                                 Dim desc As OutputDescription = output.Description
                                 Dim deviceName As String = desc.DeviceName.TrimEnd(ChrW(0))
@@ -1092,7 +1090,7 @@ Module VideoEngineHost
             Dim consoleSessionId As UInteger = 0UI
             ' UInt32.MaxValue (0xFFFFFFFF) is the same value the API returns when no session is
             ' attached to the console.
-            Try : consoleSessionId = WTSGetActiveConsoleSessionIdLocal() : Catch : consoleSessionId = UInt32.MaxValue : End Try
+            Try : consoleSessionId = WTSGetActiveConsoleSessionId() : Catch : consoleSessionId = UInt32.MaxValue : End Try
 
             Program.InternalLog(
                 $"[VideoEngine] Helper running in WinSession={currentSessionId}.  " &

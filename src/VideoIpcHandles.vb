@@ -33,7 +33,7 @@ Friend NotInheritable Class VideoIpcHandles
     ''' <summary>MMF 名称</summary>
     Public ReadOnly Property MmfName As String
 
-    ''' <summary>IDR 信号事件名称</summary>
+    ''' <summary>DataReady 事件名称</summary>
     Public ReadOnly Property EventName As String
 
     ''' <summary>消费回执事件名称</summary>
@@ -43,7 +43,7 @@ Friend NotInheritable Class VideoIpcHandles
     Public ReadOnly Property Mmf As MemoryMappedFile
 
     ''' <summary>等待句柄</summary>
-    Public ReadOnly Property WaitHandle As Threading.EventWaitHandle
+    Public ReadOnly Property DataReadyHandle As Threading.EventWaitHandle
 
     ''' <summary>消费回执句柄</summary>
     Public ReadOnly Property ConsumedHandle As Threading.EventWaitHandle
@@ -65,14 +65,14 @@ Friend NotInheritable Class VideoIpcHandles
     ''' Private, so only code inside this class can create instances.
     ''' </summary>
     Private Sub New(mmfName As String, eventName As String, consumedEventName As String, forceIDREventName As String,
-                    mmf As MemoryMappedFile, waitHandle As Threading.EventWaitHandle,
+                    mmf As MemoryMappedFile, dataReadyHandle As Threading.EventWaitHandle,
                     consumedHandle As Threading.EventWaitHandle, forceIDRHandle As Threading.EventWaitHandle)
         Me.MmfName = mmfName
         Me.EventName = eventName
         Me.ConsumedEventName = consumedEventName
         Me.ForceIDREventName = forceIDREventName
         Me.Mmf = mmf
-        Me.WaitHandle = waitHandle
+        Me.DataReadyHandle = dataReadyHandle
         Me.ConsumedHandle = consumedHandle
         Me.ForceIDRHandle = forceIDRHandle
     End Sub
@@ -122,7 +122,7 @@ Friend NotInheritable Class VideoIpcHandles
         Dim forceIDREventName = baseName & "_ForceIDR"
 
         Dim mmf As MemoryMappedFile = Nothing
-        Dim waitHandle As Threading.EventWaitHandle = Nothing
+        Dim dataReadyHandle As Threading.EventWaitHandle = Nothing
         Dim consumedHandle As Threading.EventWaitHandle = Nothing
         Dim forceIDRHandle As Threading.EventWaitHandle = Nothing
         Try
@@ -130,17 +130,17 @@ Friend NotInheritable Class VideoIpcHandles
 
             Dim eventSecurity As New EventWaitHandleSecurity()
             eventSecurity.AddAccessRule(New EventWaitHandleAccessRule(userSid, EventWaitHandleRights.FullControl, AccessControlType.Allow))
-            waitHandle = Threading.EventWaitHandleAcl.Create(False, Threading.EventResetMode.AutoReset, eventName, Nothing, eventSecurity)
+            dataReadyHandle = Threading.EventWaitHandleAcl.Create(False, Threading.EventResetMode.AutoReset, eventName, Nothing, eventSecurity)
             consumedHandle = Threading.EventWaitHandleAcl.Create(True, Threading.EventResetMode.AutoReset, consumedEventName, Nothing, eventSecurity)
             forceIDRHandle = Threading.EventWaitHandleAcl.Create(False, Threading.EventResetMode.AutoReset, forceIDREventName, Nothing, eventSecurity)
 
             Return New VideoIpcHandles(mmfName, eventName, consumedEventName, forceIDREventName,
-                                       mmf, waitHandle, consumedHandle, forceIDRHandle)
+                                       mmf, dataReadyHandle, consumedHandle, forceIDRHandle)
         Catch
             ' What was created before the failure is released; the exception goes to the caller.
             forceIDRHandle?.Dispose()
             consumedHandle?.Dispose()
-            waitHandle?.Dispose()
+            dataReadyHandle?.Dispose()
             mmf?.Dispose()
             Throw
         End Try
@@ -207,7 +207,7 @@ Friend NotInheritable Class VideoIpcHandles
         Catch
         End Try
         Try
-            WaitHandle?.Dispose()
+            DataReadyHandle?.Dispose()
         Catch
         End Try
         Try
