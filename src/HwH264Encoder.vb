@@ -190,7 +190,7 @@ Partial Public NotInheritable Class HwH264Encoder
 
     Private Function Initialize() As Boolean
         Try
-            ' --- Step 1: Enumerate and activate an H.264 MFT ---
+            ' --- Enumerate and activate an H.264 MFT ---
             If _preferHardware Then
                 ' Hardware is tried first only when requested. Any failure on this path falls
                 ' through to the software search.
@@ -341,8 +341,8 @@ Partial Public NotInheritable Class HwH264Encoder
                 Try
                     ' A candidate that fails to activate is skipped, and the next one is tried.
                     mft = MediaFactory.MFCreateTransformFromCLSID(MFT_CATEGORY_VIDEO_ENCODER, activate(i))
-                Catch winactex As Exception
-                    Program.InternalLog($"[HwH264]   Candidate[{i + 1}/{count}] activation FAILED: {winactex.Message}")
+                Catch ex As Exception
+                    Program.InternalLog($"[HwH264]   Candidate[{i + 1}/{count}] activation FAILED: {ex.Message}")
                     Continue For
                 End Try
 
@@ -358,8 +358,7 @@ Partial Public NotInheritable Class HwH264Encoder
 
                 ' The first candidate that offers H.264 output wins. Later candidates are never
                 ' activated.
-                Dim supportsH264Out As Boolean = SupportsH264Output(mft, i, count)
-                If Not supportsH264Out Then
+                If Not SupportsH264Output(mft, i, count) Then
                     Program.InternalLog($"[HwH264]   Candidate[{i + 1}/{count}] REJECTED — does not offer MFVideoFormat_H264 as an output type (not a real encoder, probably a decoder or audio MFT). Releasing.")
                     ' Rejected candidates are released here so only the winner stays alive.
                     Try : mft.Dispose() : Catch : End Try
@@ -692,15 +691,15 @@ Partial Public NotInheritable Class HwH264Encoder
             ' _frameCount is already incremented, so this logs frames 1 to 4, with up to 64
             ' leading bytes each.
             Try
-                Dim dp As IntPtr, ml As Integer, cl As Integer
-                inputBuf.Lock(dp, ml, cl)
+                Dim diagPtr As IntPtr, diagMaxLen As Integer, diagCurLen As Integer
+                inputBuf.Lock(diagPtr, diagMaxLen, diagCurLen)
                 Try
-                    Dim wt As String = $"[HwH264][NV12-DIAG] Frame#{_frameCount} — Buffer: size={nv12.Length}, MaxLen={ml}, CurrLen={cl}"
+                    Dim diagLine As String = $"[HwH264][NV12-DIAG] Frame#{_frameCount} — Buffer: size={nv12.Length}, MaxLen={diagMaxLen}, CurrLen={diagCurLen}"
                     Dim n As Integer = Math.Min(64, nv12.Length)
                     For ii As Integer = 0 To n - 1
-                        wt &= If(ii = 0, " Y[0-", If(ii = 64, " UV[", "")) & $"{nv12(ii):X2}"
+                        diagLine &= If(ii = 0, " Y[0-", If(ii = 64, " UV[", "")) & $"{nv12(ii):X2}"
                     Next
-                    Program.InternalLog(wt)
+                    Program.InternalLog(diagLine)
                 Finally
                     inputBuf.Unlock()
                 End Try
