@@ -64,14 +64,8 @@ Public Module ConnectivityChecker
         Dim cts As New CancellationTokenSource()
         _jobs(jobId) = cts
 
-        Dim capturedHub = hub
-        Dim capturedConn = controllerConnId
-        Dim capturedJob = jobId
-        Dim capturedExe = exeName
-        Dim capturedArgs = args
-        Dim capturedTarget = target
         Task.Run(Sub()
-                     RunDiagnosticAsync(capturedHub, capturedConn, capturedJob, capturedExe, capturedArgs, capturedTarget, cts.Token)
+                     RunDiagnostic(hub, controllerConnId, jobId, exeName, args, target, cts.Token)
                  End Sub)
     End Sub
 
@@ -84,13 +78,13 @@ Public Module ConnectivityChecker
         End If
     End Sub
 
-    Private Sub RunDiagnosticAsync(hub As HubConnection,
-                                   controllerConnId As String,
-                                   jobId As String,
-                                   exeName As String,
-                                   args As List(Of String),
-                                   target As String,
-                                   ct As CancellationToken)
+    Private Sub RunDiagnostic(hub As HubConnection,
+                              controllerConnId As String,
+                              jobId As String,
+                              exeName As String,
+                              args As List(Of String),
+                              target As String,
+                              ct As CancellationToken)
         Dim psi As New ProcessStartInfo() With {
             .FileName = exeName,
             .UseShellExecute = False,
@@ -150,12 +144,12 @@ Public Module ConnectivityChecker
             FireComplete(hub, controllerConnId, jobId, False, $"Diagnostic failed: {ex.Message}")
         Finally
             Try : proc.Dispose() : Catch : End Try
-            Dim c As CancellationTokenSource = Nothing
+            Dim registered As CancellationTokenSource = Nothing
             ' Removes the job's entry when the run ends, so a later Cancel for this id finds
             ' nothing and does nothing. An entry that a newer run with this id registered is left
             ' alone.
-            If _jobs.TryGetValue(jobId, c) AndAlso c.Token = ct AndAlso _jobs.TryRemove(New KeyValuePair(Of String, CancellationTokenSource)(jobId, c)) Then
-                Try : c.Dispose() : Catch : End Try
+            If _jobs.TryGetValue(jobId, registered) AndAlso registered.Token = ct AndAlso _jobs.TryRemove(New KeyValuePair(Of String, CancellationTokenSource)(jobId, registered)) Then
+                Try : registered.Dispose() : Catch : End Try
             End If
         End Try
     End Sub
@@ -173,12 +167,9 @@ Public Module ConnectivityChecker
     End Sub
 
     Private Sub FireAndForgetInvoke(hub As HubConnection, method As String, ParamArray args As Object())
-        Dim capHub = hub
-        Dim capMethod = method
-        Dim capArgs = args
         Task.Run(Async Function()
                      Try
-                         Await capHub.InvokeCoreAsync(capMethod, capArgs)
+                         Await hub.InvokeCoreAsync(method, args)
                      Catch
                      End Try
                  End Function)

@@ -33,7 +33,7 @@ Public Module DriveOptimiser
 
         ' Start returns at once; every outcome, including staging and launch failures, is reported
         ' only through SendDriveOptimiseComplete.
-        Task.Run(Sub() RunOptimiseAsync(hub, controllerConnId, jobId, cts.Token))
+        Task.Run(Sub() RunOptimise(hub, controllerConnId, jobId, cts.Token))
     End Sub
 
     Public Sub Cancel(jobId As String)
@@ -47,7 +47,7 @@ Public Module DriveOptimiser
 
     ' ── Core optimisation pipeline ────────────────────────────────────────────
 
-    Private Sub RunOptimiseAsync(hub As HubConnection, controllerConnId As String, jobId As String, ct As CancellationToken)
+    Private Sub RunOptimise(hub As HubConnection, controllerConnId As String, jobId As String, ct As CancellationToken)
         Dim scriptPath As String = Nothing
         Try
             scriptPath = WriteScriptToTempFile(jobId)
@@ -76,10 +76,10 @@ Public Module DriveOptimiser
 
         Program.InternalLog($"[DriveOptimise] launching  job={jobId}  script={scriptPath}")
 
-        Dim pr As Process = Nothing
+        Dim proc As Process = Nothing
         Try
-            pr = Process.Start(psi)
-            If pr Is Nothing Then
+            proc = Process.Start(psi)
+            If proc Is Nothing Then
                 FireComplete(hub, controllerConnId, jobId, False, "Failed to start powershell.exe")
                 Return
             End If
@@ -92,17 +92,16 @@ Public Module DriveOptimiser
 
         Try
             ' Stream stdout and stderr lines concurrently
-            Dim outTask As Task = StreamLinesAsync(pr.StandardOutput, hub, controllerConnId, jobId, ct)
-            Dim errTask As Task = StreamLinesAsync(pr.StandardError, hub, controllerConnId, jobId, ct)
+            Dim outTask As Task = StreamLinesAsync(proc.StandardOutput, hub, controllerConnId, jobId, ct)
+            Dim errTask As Task = StreamLinesAsync(proc.StandardError, hub, controllerConnId, jobId, ct)
 
             ' Wait for process exit or CTS cancellation
-            Dim waitTask As Task = pr.WaitForExitAsync(ct)
             ' Returns when the process exits or the token is cancelled, whichever comes first.
-            Task.WhenAny(waitTask, Task.Delay(Timeout.Infinite, ct)).Wait()
+            Task.WhenAny(proc.WaitForExitAsync(ct), Task.Delay(Timeout.Infinite, ct)).Wait()
 
             ' Killing the whole tree also stops the defrag.exe child that PowerShell started.
-            If ct.IsCancellationRequested AndAlso Not pr.HasExited Then
-                Try : pr.Kill(entireProcessTree:=True) : Catch : End Try
+            If ct.IsCancellationRequested AndAlso Not proc.HasExited Then
+                Try : proc.Kill(entireProcessTree:=True) : Catch : End Try
             End If
 
             ' Each reader gets at most 2 s to drain, so a stuck pipe cannot hold back the
@@ -111,7 +110,7 @@ Public Module DriveOptimiser
             Try : errTask.Wait(2000) : Catch : End Try
 
             ' -1 marks a process that still had not exited, for example right after a kill.
-            Dim exitCode = If(pr.HasExited, pr.ExitCode, -1)
+            Dim exitCode = If(proc.HasExited, proc.ExitCode, -1)
             Dim duration = DateTime.UtcNow - startTime
             Dim wasCancelled = ct.IsCancellationRequested
             ' Success needs both no cancellation and exit code 0.
@@ -126,16 +125,16 @@ Public Module DriveOptimiser
         Catch ex As Exception
             FireComplete(hub, controllerConnId, jobId, False, $"Drive optimisation failed: {ex.Message}")
         Finally
-            Try : pr.Dispose() : Catch : End Try
+            Try : proc.Dispose() : Catch : End Try
             Try
                 If Not String.IsNullOrEmpty(scriptPath) AndAlso File.Exists(scriptPath) Then File.Delete(scriptPath)
             Catch
             End Try
-            Dim ds As CancellationTokenSource = Nothing
+            Dim registered As CancellationTokenSource = Nothing
             ' Only this run's own entry is removed; one that a newer run with this id registered
             ' stays, so Cancel can still stop that run.
-            If _jobs.TryGetValue(jobId, ds) AndAlso ds.Token = ct AndAlso _jobs.TryRemove(New KeyValuePair(Of String, CancellationTokenSource)(jobId, ds)) Then
-                Try : ds.Dispose() : Catch : End Try
+            If _jobs.TryGetValue(jobId, registered) AndAlso registered.Token = ct AndAlso _jobs.TryRemove(New KeyValuePair(Of String, CancellationTokenSource)(jobId, registered)) Then
+                Try : registered.Dispose() : Catch : End Try
             End If
         End Try
     End Sub

@@ -259,7 +259,7 @@ Public Module LogStore
                 Using cmd As SqlCommand = cn.CreateCommand()
                     cmd.CommandText = "SELECT COUNT_BIG(*) FROM dbo.TagSamples WHERE Sent = 0"
                     Dim o = cmd.ExecuteScalar()
-                    Return If(o Is Nothing OrElse o Is DBNull.Value, CLng(0), CType(Convert.ToInt64(o), Long))
+                    Return If(o Is Nothing OrElse o Is DBNull.Value, CLng(0), Convert.ToInt64(o))
                 End Using
             End Using
         Catch ex As Exception

@@ -120,9 +120,9 @@ Public Module RdpTunnelManager
                 End Try
                 If sendFailed Then Exit Do
             Loop
-        Catch firstEx As Exception
+        Catch ex As Exception
             ' This also catches the cancellation raised when CloseAsync cancels the token.
-            DiagBridge.SendForTunnel(tunnelId, "RDP-PumpErr", $"tunnelId={shortId} pump exception: {firstEx.GetType().Name}: {firstEx.Message}")
+            DiagBridge.SendForTunnel(tunnelId, "RDP-PumpErr", $"tunnelId={shortId} pump exception: {ex.GetType().Name}: {ex.Message}")
         End Try
 
         ' If the tunnel was already removed elsewhere, this CloseAsync finds no entry and sends
@@ -187,16 +187,16 @@ Public Module RdpTunnelManager
 
         ' 5. TCP connect to local RDP listener on effective port, with a hard 8-second deadline.
         DiagBridge.SendForTunnel(tunnelId, "RDP-TCP", $"tunnelId={shortId} — connecting to 127.0.0.1:{effectivePort} (8 s deadline)…")
-        Dim readerTcp As TcpClient = Nothing
+        Dim tcp As TcpClient = Nothing
         Dim connErr As String = Nothing
         Try
-            readerTcp = New TcpClient()
-            readerTcp.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive, True)
+            tcp = New TcpClient()
+            tcp.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive, True)
             ' Disabling Nagle keeps small interactive RDP packets from being held back for
             ' coalescing.
-            readerTcp.NoDelay = True
+            tcp.NoDelay = True
 
-            Dim connTask = readerTcp.ConnectAsync("127.0.0.1", effectivePort)
+            Dim connTask = tcp.ConnectAsync("127.0.0.1", effectivePort)
             Dim timeoutTask = Task.Delay(TimeSpan.FromSeconds(8))
             Dim done = Await Task.WhenAny(connTask, timeoutTask)
 
@@ -213,9 +213,9 @@ Public Module RdpTunnelManager
 
         If connErr IsNot Nothing Then
             DiagBridge.SendForTunnel(tunnelId, "RDP-TCPFail", $"tunnelId={shortId} TCP connect to 127.0.0.1:{effectivePort} FAILED: {connErr}")
-            ' The null check covers a TcpClient constructor that threw before readerTcp was
+            ' The null check covers a TcpClient constructor that threw before tcp was
             ' assigned.
-            Try : readerTcp?.Dispose() : Catch : End Try
+            Try : tcp?.Dispose() : Catch : End Try
             Try
                 Await connection.InvokeAsync("RdpTunnelReady", tunnelId, False, connErr)
             Catch
@@ -225,19 +225,18 @@ Public Module RdpTunnelManager
 
         DiagBridge.SendForTunnel(tunnelId, "RDP-TCPOK", $"tunnelId={shortId} TCP connected to 127.0.0.1:{effectivePort}")
 
-        Dim capturedReadyId As String = Nothing
         Dim cts As New CancellationTokenSource()
-        Dim entry As New TunnelEntry() With {.Client = readerTcp, .Cts = cts}
+        Dim entry As New TunnelEntry() With {.Client = tcp, .Cts = cts}
         ' The entry is registered before RdpTunnelReady is sent, so data the server forwards right
         ' after the ack already finds it in HandleDataAsync. TryAdd also re-checks the duplicate
-        ' test at 145, because the connect awaits in between.
+        ' test above, because the connect awaits in between.
         If Not _tunnels.TryAdd(tunnelId, entry) Then
             ' Another thread already registered this tunnelId (shouldn't happen
             ' in practice, but guard against pathological retries / parallel opens).
             Try : cts.Cancel() : Catch : End Try
             Try : cts.Dispose() : Catch : End Try
-            Try : readerTcp.Close() : Catch : End Try
-            Try : readerTcp.Dispose() : Catch : End Try
+            Try : tcp.Close() : Catch : End Try
+            Try : tcp.Dispose() : Catch : End Try
             Try
                 Await connection.InvokeAsync("RdpTunnelReady", tunnelId, False, "duplicate tunnel id (race)")
             Catch
@@ -252,9 +251,8 @@ Public Module RdpTunnelManager
 
         DiagBridge.SendForTunnel(tunnelId, "RDP-Ready", $"tunnelId={shortId} READY — RdpTunnelReady sent to server; bytes can now flow")
 
-        capturedReadyId = tunnelId
         ' Launch read pump in background, bound to the controller-supplied tunnelId.
-        Task.Run(Function() PumpAsync(connection, capturedReadyId, cts.Token))
+        Task.Run(Function() PumpAsync(connection, tunnelId, cts.Token))
     End Function
 
     ''' <summary>Handles incoming tunnel data from the server and writes it to the local Loopback TcpClient.</summary>
