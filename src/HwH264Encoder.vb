@@ -841,7 +841,7 @@ Partial Public NotInheritable Class HwH264Encoder
         End While
 
         If iterations >= 64 Then
-            Program.InternalLog($"[HwH264][Drain] *** Safety cap reached ({64} iterations) — " &
+            Program.InternalLog($"[HwH264][Drain] *** Safety cap reached (64 iterations) — " &
                         $"forced exit.  total={dest.Length:N0} bytes.  " &
                         $"This is unexpected; check encoder configuration.")
         End If
