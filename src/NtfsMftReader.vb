@@ -131,7 +131,7 @@ Public Module NtfsMftReader
                 End If
 
                 ' Apply fixup for MFT record 0
-                If Not TryApplyFixup(mft0, bytesPerSector) Then Return Nothing
+                If Not TryApplyFixup(mft0) Then Return Nothing
 
                 ' Parse $DATA attribute data runs
                 Dim dataRuns = ParseDataRuns(mft0, recSize)
@@ -189,7 +189,7 @@ Public Module NtfsMftReader
 
                         Dim offset As Integer = 0
                         While offset + recSize <= bytesRead
-                            Dim entry = ParseRecord(chunkBuf, offset, recSize, globalRecordIndex, bytesPerSector)
+                            Dim entry = ParseRecord(chunkBuf, offset, recSize, globalRecordIndex)
                             If entry IsNot Nothing Then
                                 ' Each entry is stored at its own record number; BuildTree looks
                                 ' parents up through entries(Parent).
@@ -227,7 +227,7 @@ Public Module NtfsMftReader
     ' Returns Nothing if the record is not in-use or cannot be parsed.
     ' =========================================================================
     Private Function ParseRecord(buf As Byte(), offset As Integer, recSize As Integer,
-                                  recordIndex As Long, bytesPerSector As Integer) As MftEntry
+                                  recordIndex As Long) As MftEntry
         ' Check FILE signature
         If buf(offset + 0) <> &H46 OrElse buf(offset + 1) <> &H49 OrElse
            buf(offset + 2) <> &H4C OrElse buf(offset + 3) <> &H45 Then
@@ -239,7 +239,7 @@ Public Module NtfsMftReader
         Array.Copy(buf, offset, rec, 0, recSize)
 
         ' Apply fixup
-        If Not TryApplyFixup(rec, bytesPerSector) Then Return Nothing
+        If Not TryApplyFixup(rec) Then Return Nothing
 
         ' Record flags at offset 22
         Dim flags As UShort = BitConverter.ToUInt16(rec, 22)
@@ -380,11 +380,11 @@ Public Module NtfsMftReader
     ' Apply NTFS fixup (update sequence) to a mutable record buffer.
     ' TryApplyFixup modifies rec in place. Returns True on success.
     ' =========================================================================
-    Private Sub ApplyFixup(rec As Byte(), bytesPerSector As Integer)
-        TryApplyFixup(rec, bytesPerSector)
+    Private Sub ApplyFixup(rec As Byte())
+        TryApplyFixup(rec)
     End Sub
 
-    Private Function TryApplyFixup(rec As Byte(), bytesPerSector As Integer) As Boolean
+    Private Function TryApplyFixup(rec As Byte()) As Boolean
         Dim usaOffset As Integer = BitConverter.ToUInt16(rec, 4)
         Dim usaCount As Integer = BitConverter.ToUInt16(rec, 6)
 
