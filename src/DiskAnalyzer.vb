@@ -372,10 +372,11 @@ Public Module DiskAnalyzer
                 .Parent = Nothing,
                 .Children = New List(Of ScanNode)()
             }
+            Dim nodePath = oldNode.FullPath()
             Try
                 ' If the timestamp can't be read, Modified stays MinValue and is later sent as
                 ' null.
-                newSubtree.Modified = Directory.GetLastWriteTime(oldNode.FullPath())
+                newSubtree.Modified = Directory.GetLastWriteTime(nodePath)
             Catch
             End Try
 
@@ -386,7 +387,7 @@ Public Module DiskAnalyzer
             ' after the splice. A fresh ScanStats makes progress counts start from zero for
             ' this folder.
             Try
-                WalkSubtreeInto(newSubtree, oldNode.FullPath(), cts.Token, onProgress _
+                WalkSubtreeInto(newSubtree, nodePath, cts.Token, onProgress _
                                 , topFiles:=Nothing, topFolders:=Nothing, stats:=New ScanStats())
             Catch ex As OperationCanceledException
                 detail.ErrorMessage = "Refresh cancelled."

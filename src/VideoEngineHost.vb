@@ -200,7 +200,7 @@ Module VideoEngineHost
         _desktopMgr.Initialise()
 
         Dim mmf           As MemoryMappedFile         = Nothing
-        Dim viewAccessor    As MemoryMappedViewAccessor = Nothing
+        Dim viewAccessor  As MemoryMappedViewAccessor = Nothing
         Dim dataReadyEvt  As EventWaitHandle          = Nothing   ' Signal to the Agent
         Dim consumedEvt   As EventWaitHandle          = Nothing   ' Reader-ready gate
         Dim forceIDREvt   As EventWaitHandle          = Nothing   ' Request-IDR signal
@@ -774,7 +774,7 @@ Module VideoEngineHost
             Catch ex As Exception
                 Program.InternalLog($"[VideoEngine] capture dispose error: {ex.Message}")
             End Try
-            Try : viewAccessor?.Dispose()          : Catch : End Try
+            Try : viewAccessor?.Dispose()        : Catch : End Try
             Try : mmf?.Dispose()                 : Catch : End Try
             Try : dataReadyEvt?.Dispose()        : Catch : End Try
             Try : consumedEvt?.Dispose()         : Catch : End Try
@@ -929,7 +929,7 @@ Module VideoEngineHost
         ' Zero or negative indices are clamped to 1, so they resolve like the primary (first) GDI
         ' monitor.
         Dim gdiMonitorNum As Integer = Math.Max(1, gdiMonitorIndex)  ' 1-based GDI → ordinal
-        Dim monitors           As List(Of ScreenCapture.MonitorInfo) = Nothing
+        Dim monitors      As List(Of ScreenCapture.MonitorInfo) = Nothing
         Try
             monitors = ScreenCapture.GetMonitors()
         Catch ex As Exception
